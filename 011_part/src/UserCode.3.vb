@@ -1,0 +1,16 @@
+Imports Foxtable
+
+Partial Public Module UserCode
+
+
+    ''' <summary>
+    ''' 窗体打开
+    ''' </summary>
+    ''' <param name="e">可用于取消打开窗体等操作</param>
+    Public Sub AZJgrWOvbiWzUTg37(ByVal e As FormEventArgs)
+        ' Drops unsaved edits to the current entry when this form opens.
+        Tables("dbo_钱款流水").Current.Reject()
+    End Sub
+
+
+End Module

@@ -1,0 +1,20 @@
+Imports Foxtable
+Imports Foxtable.WinForm
+
+Partial Public Module UserCode
+
+
+    ''' <summary>
+    ''' 文本改变
+    ''' </summary>
+    ''' <param name="e">可用于取消的引发事件的事件参数</param>
+    Public Sub A8okVzajxTOOURV6E(ByVal e As ControlEventArgs)
+        Dim db As DropDownBox = e.Sender
+        ' Only an open list is closed, so a closed box is left alone.
+        If db.DroppedDown Then
+            db.CloseDropdown(False)
+        End If
+    End Sub
+
+
+End Module
