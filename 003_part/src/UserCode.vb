@@ -29,7 +29,7 @@ Public Module UserCode
          End IF
       End If
       ' Recomputed after a change to any column.
-      Var("开票总金额") = Tables("dbo_开票流水明细表").Compute("sum(金额)")
+      Vars("开票总金额") = Tables("开票编辑_Table2").Compute("sum(金额)")
    End Sub
 
 End Module

@@ -91,4 +91,16 @@ Public Module UserCode
 
     End Sub
 
+    ''' <summary>
+    ''' 新增开票
+    ''' </summary>
+    Public Sub 新增开票()
+        Dim r As Foxtable.DataRow = OO_00oOO.DataTables("dbo_开票流水").AddNew()
+        r("开票流水单号") = "KP" & Format(Date.Now, "yyyyMMddHHmmss")
+        OO_00oOO.Vars("开票流水主表新增行") = r
+        OO_00oOO.Vars("当前开票流水单号") = r("开票流水单号")
+        OO_00oOO.Vars("开票流水单据状态") = "新增"
+        OO_00oOO.Forms("开票编辑").Open()
+    End Sub
+
 End Module

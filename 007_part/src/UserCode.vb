@@ -51,4 +51,11 @@ Public Module UserCode
         Vars("钱款流水当前行") = e.Row
         Forms("钱款流水").Open
     End Sub
+    Public Sub 新增钱款流水()
+        Dim r As Foxtable.Row = Tables("dbo_钱款流水").AddNew()
+        r("流水单号") = "HK" & Format(Date.Now, "yyyyMMddHHmmss")
+        Vars("钱款流水当前行状态") = "新增"
+        Vars("钱款流水当前行") = r
+        Forms("钱款流水").Open()
+    End Sub
 End Module
