@@ -143,8 +143,9 @@ Namespace Foxtable
             Output.WriteLine("== " & t.Name & ": " & rows.Count & " rows, current " & t.Position & ", row height " & t.DefaultRowHeight &
                 If(t.Filter = "", "", ", filter " & t.Filter) & If(t.AllowEdit, "", ", not editable") & If(t.Visible, "", ", hidden"))
             Output.WriteLine("     " & String.Join(" | ", cols.Select(Function(c) If(t.ColWidths Is Nothing, c, c & "(" & t.ColWidths(Array.IndexOf(t.ColWidths, c) + 1) & ")"))))
-            For i As Integer = 0 To rows.Count - 1
-                Output.WriteLine(If(i = t.Position, ">", " ") & i & If(rows(i).Checked, " [x] ", " [ ] ") & String.Join(" | ", cols.Select(Function(c) Text(rows(i)(c)))))
+            Dim position As Integer = t.Position
+            For Each row As Row In rows
+                Output.WriteLine(If(rows.IndexOf(row) = position, ">", " ") & rows.IndexOf(row) & If(row.Checked, " [x] ", " [ ] ") & String.Join(" | ", cols.Select(Function(c) Text(row(c)))))
             Next
             If Not t.Subtotaled Then Return
             For Each g As SubtotalGroup In t.SubtotalGroups
