@@ -12,9 +12,7 @@ Namespace Foxtable
             Select Case w(0)
                 Case "open" : Forms(w(1)).Open()
                 Case "close" : Forms(w(1)).Close()
-                Case "main"
-                    MainTable = Tables(w(1))
-                    CurrentTable = MainTable
+                Case "main" : MainTable = Tables(w(1))
                 Case "menu" : Invoke(Menus(arg(1)))
                 Case "show" : Show(arg(1))
                 Case "select", "dblclick", "check", "delete", "edit", "add", "save"

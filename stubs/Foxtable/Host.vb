@@ -82,6 +82,7 @@ Namespace Foxtable
             End Get
             Set(value As Table)
                 _mainTable = value
+                CurrentTable = value
                 Host.Raise("Project.MainTableChanged", Nothing)
             End Set
         End Property
