@@ -131,6 +131,7 @@ Public Module UserCode
     Private Function QuoteText(v As Object) As String
         Return Convert.ToString(v).Replace("'", "''")
     End Function
+
     Sub 新增抵扣()
         Vars("当前抵扣流水状态") = "新增"
         Forms("抵扣流水").Open()
@@ -141,5 +142,4 @@ Public Module UserCode
         Vars("当前抵扣流水单号") = Tables("抵扣流水").Current("抵扣流水单号")
         Forms("抵扣流水").Open()
     End Sub
-
 End Module

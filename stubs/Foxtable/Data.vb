@@ -28,7 +28,7 @@ Namespace Foxtable
 
     Public Class DataTable
         Friend Const Key As String = "ID"
-        Public ReadOnly Property Name As String
+        Friend ReadOnly Property Name As String
         Friend Data As New System.Data.DataTable
         Friend Source, SelectSql, BaseTable As String
         Friend IsQuery As Boolean
@@ -56,7 +56,7 @@ Namespace Foxtable
             Reload()
         End Sub
 
-        Public Sub Save()
+        Friend Sub Save()
             For Each r As System.Data.DataRow In Data.Rows.Cast(Of System.Data.DataRow).ToList()
                 SaveRow(r)
             Next
@@ -189,11 +189,11 @@ Namespace Foxtable
             Owner.SaveRow(Sys)
         End Sub
 
-        Public Sub Reject()
+        Friend Sub Reject()
             If Sys.RowState <> DataRowState.Detached Then Sys.RejectChanges()
         End Sub
 
-        Public Sub Delete()
+        Friend Sub Delete()
             Owner.DeleteRow(Me)
         End Sub
     End Class

@@ -4,7 +4,7 @@
 Namespace Foxtable
 
     Public Class Form
-        Public ReadOnly Property Name As String
+        Friend ReadOnly Property Name As String
         Public ReadOnly Property Opened As Boolean
         Public Property DropDownBox As WinForm.DropDownBox
         Public Property DropTable As Table
@@ -68,7 +68,7 @@ End Namespace
 Namespace Foxtable.WinForm
 
     Public Class Control
-        Public Property Name As String
+        Friend Property Name As String
         Friend Form As Form
         Friend DropForm, BindTable, BindField As String
         Public Property Enabled As Boolean = True
