@@ -2,7 +2,6 @@
 ' read from and saved to the project's SQLite data source (the stand-in for SQL Server).
 Imports System.Data
 Imports System.Globalization
-Imports System.Runtime.CompilerServices
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
@@ -33,7 +32,7 @@ Namespace Foxtable
         Friend Source, SelectSql, BaseTable As String
         Friend IsQuery As Boolean
         Friend View As Table
-        Private Shared ReadOnly Busy As New HashSet(Of String)
+        Private Shared ReadOnly Busy As New HashSet(Of Tuple(Of System.Data.DataRow, String))
 
         Friend Sub New(name As String)
             Me.Name = name
@@ -69,8 +68,8 @@ Namespace Foxtable
             Select Case r.RowState
                 Case DataRowState.Added
                     cols = cols.Where(Function(c) r(c) IsNot DBNull.Value).ToList()
-                    cmd.CommandText = "insert into " & BaseTable & " (" & String.Join(",", cols.Select(Function(c) """" & c.ColumnName & """")) &
-                        ") values (" & String.Join(",", cols.Select(Function(c, i) "@p" & i)) & "); select last_insert_rowid()"
+                    cmd.CommandText = "insert into " & BaseTable & If(cols.Count = 0, " default values", " (" & String.Join(",", cols.Select(Function(c) """" & c.ColumnName & """")) &
+                        ") values (" & String.Join(",", cols.Select(Function(c, i) "@p" & i)) & ")") & "; select last_insert_rowid()"
                 Case DataRowState.Modified
                     cmd.CommandText = "update " & BaseTable & " set " & String.Join(",", cols.Select(Function(c, i) """" & c.ColumnName & """=@p" & i)) & " where " & Key & "=@id"
                 Case DataRowState.Deleted
@@ -94,7 +93,7 @@ Namespace Foxtable
             If col Is Nothing Then Throw New ArgumentException("列 " & name & " 不存在: " & Me.Name)
             Dim v As Object = ToColumn(value, col.DataType)
             If Equals(r(col), v) Then Return
-            Dim id As String = RuntimeHelpers.GetHashCode(r) & "." & name
+            Dim id As Tuple(Of System.Data.DataRow, String) = Tuple.Create(r, name)
             If Not Busy.Add(id) Then r(col) = v : Return
             Try
                 Dim e As New DataColEventArgs(New DataCol(name), New DataRow(Me, r))
