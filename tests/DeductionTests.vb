@@ -1,8 +1,6 @@
 Imports Xunit
 
 Public Class DeductionTests
-    Private Shared ReadOnly Today As String = Date.Today.ToString("yyyy-MM-dd")
-
     <Fact>
     Public Sub NewBatchListsTheUnclaimedIncomingLines()
         Dim r As String() = Replies(Run(Invoices & "insert into dbo_开票流水明细表 (开票流水单号, 发票号码, 抵扣状态) values ('KP1','F009','dk0已抵扣');", "menu 新增抵扣", "show vars", "show 抵扣流水"))

@@ -1,8 +1,6 @@
 Imports Xunit
 
 Public Class InvoiceTests
-    Private Shared ReadOnly Today As String = Date.Today.ToString("yyyy-MM-dd")
-
     <Fact>
     Public Sub TheInvoiceListFillsTheDetailWindowAndOpensTheEditor()
         Dim r As String() = Replies(Run(Invoices, "edit 开票流水 0 备注 x", "select 开票流水 1", "select 开票流水 0", "show 开票流水明细窗口",

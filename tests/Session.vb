@@ -13,6 +13,7 @@ Public Module Session
     Public Const Invoices As String = "insert into dbo_开票流水 (开票流水单号, 日期, 方向, 单位编号, 单位名称, 状态, 备注) values ('KP1','2026-12-05','开入','U002','东方布业','','进货'),('KP2','2026-12-06','开出','U001','华联纺织','已审核','');" &
         "insert into dbo_开票流水明细表 (开票流水单号, 发票号码, 品名, 单价, 数量, 金额) values ('KP1','F001','棉布',5,100,500),('KP1','F003','麻布',2,50,100),('KP2','F002','丝绸',10,30,300);" &
         "insert into dbo_钱款流水 (流水单号, 日期, 流水方向, 流水方式, 单位编号, 单位名称, 流水金额, 开票流水单号, 选中) values ('HK1','2026-12-01','汇入','公账','U001','华联纺织',300,null,null),('HK2','2026-12-02','汇入','公账','U001','华联纺织',200,null,null),('HK3','2026-12-03','汇出','公账','U002','东方布业',500,'KP1','选中'),('HK4','2026-12-04','汇出','现金','U002','东方布业',80,'',null);"
+    Public ReadOnly Today As String = Date.Today.ToString("yyyy-MM-dd")
     Private Folder As String
 
     Public Function Run(seed As String, ParamArray gestures As String()) As String
