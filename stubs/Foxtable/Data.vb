@@ -299,8 +299,7 @@ Namespace Foxtable
 
         Public ReadOnly Property Current As Row
             Get
-                Dim p As Integer = Position
-                Return If(p < 0, Nothing, Rows(p))
+                Return Rows.Find(Function(r) r.DataRow.Sys Is _current)
             End Get
         End Property
 
