@@ -29,11 +29,11 @@ Public Class DeductionTests
     <Fact>
     Public Sub TheInTableDropDownWritesTheChosenUnit()
         Dim r As String() = Replies(Run(Invoices, "menu 新增抵扣", "click 抵扣流水 Button4", "edit 抵扣流水_Table2 0 单位编号", "show 表内下拉单位选择", "type 表内下拉单位选择 TextBox1 O'N",
-            "show 表内下拉单位选择_Table1", "key 表内下拉单位选择 TextBox1 Down", "key 表内下拉单位选择 TextBox1 Enter", "show 抵扣流水_Table2", "show 表内下拉单位选择"))
+            "show 表内下拉单位选择_Table1", "key 表内下拉单位选择 TextBox1 Enter", "show 抵扣流水_Table2", "show 表内下拉单位选择"))
         Assert.Contains("表内下拉单位选择_Table1: 3 rows", r(4))
-        Assert.Contains("1 rows, current -1, row height 20, filter 单位名称 Like '%O''N%' Or 联系人 Like '%O''N%'", r(6))
-        Assert.Matches("0 \[ \] dk\d{14} \| " & Today & " \| U003 \|", r(9))
-        Assert.StartsWith("== window 表内下拉单位选择 (closed)", r(10))
+        Assert.Contains("1 rows, current 0, row height 20, filter 单位名称 Like '%O''N%' Or 联系人 Like '%O''N%'", r(6))
+        Assert.Matches("0 \[ \] dk\d{14} \| " & Today & " \| U003 \|", r(8))
+        Assert.StartsWith("== window 表内下拉单位选择 (closed)", r(9))
     End Sub
 
     <Fact>
@@ -57,12 +57,11 @@ Public Class DeductionTests
     Public Sub EditingABatchAndRemovingALineFreesItsInvoice()
         Dim seed As String = Invoices & "update dbo_开票流水明细表 set 抵扣状态 = 'dk1已抵扣' where 发票号码 = 'F001';" &
             "insert into 抵扣流水 (抵扣流水单号, 单位编号, 发票号码, 金额) values ('dk1','U002','F001',500);"
-        Dim r As String() = Replies(Run(seed, "select 抵扣流水 0", "menu 编辑抵扣", "show 抵扣流水", "select 抵扣流水_Table2 0", "click 抵扣流水 Button2", "click 抵扣流水 Button3",
-            "menu 新增抵扣", "show 抵扣流水_Table1"))
-        Assert.Matches("抵扣流水_Table1: 1 rows[^=]*0 \[x\] [^=]* F001 [^=]*dk1已抵扣", r(3))
-        Assert.Matches("抵扣流水_Table2: 1 rows[^=]*0 \[ \] dk1 ", r(3))
+        Dim r As String() = Replies(Run(seed, "menu 编辑抵扣", "show 抵扣流水", "click 抵扣流水 Button2", "click 抵扣流水 Button3", "menu 新增抵扣", "show 抵扣流水_Table1"))
+        Assert.Matches("抵扣流水_Table1: 1 rows[^=]*0 \[x\] [^=]* F001 [^=]*dk1已抵扣", r(2))
+        Assert.Matches("抵扣流水_Table2: 1 rows[^=]*0 \[ \] dk1 ", r(2))
         Assert.Equal("0", Execute("select count(*) from 抵扣流水"))
-        Assert.Contains("抵扣流水_Table1: 2 rows", r(8))
+        Assert.Contains("抵扣流水_Table1: 2 rows", r(6))
     End Sub
 
     <Fact>
@@ -74,17 +73,18 @@ Public Class DeductionTests
 
     <Fact>
     Public Sub UnitsAreEditableOnlyWhileTheirWindowIsOpen()
-        Dim r As String() = Replies(Run("", "edit dbo_单位信息 0 联系人 x", "open 单位信息", "edit dbo_单位信息 0 联系人 赵六", "edit dbo_单位信息 1 联系人 钱七", "click 单位信息 Button1",
-            "edit dbo_单位信息 0 联系人 y", "open 单位信息", "edit dbo_单位信息 2 联系人 孙八", "close 单位信息", "show dbo_单位信息"))
-        Assert.StartsWith("refused: dbo_单位信息 不允许编辑", r(1))
-        Assert.StartsWith("refused: dbo_单位信息 不允许编辑", r(6))
-        Assert.Contains("2 [ ] U003 | O'Neil 贸易 | 王五", r(10))
+        Dim r As String() = Replies(Run("", "open 单位信息", "close 单位信息", "edit dbo_单位信息 0 联系人 x", "open 单位信息", "edit dbo_单位信息 0 联系人 赵六", "edit dbo_单位信息 1 联系人 钱七",
+            "click 单位信息 Button1", "edit dbo_单位信息 0 联系人 y", "open 单位信息", "edit dbo_单位信息 2 联系人 孙八", "close 单位信息", "show dbo_单位信息"))
+        Assert.Equal("", r(2))
+        Assert.StartsWith("refused: dbo_单位信息 不允许编辑", r(3))
+        Assert.StartsWith("refused: dbo_单位信息 不允许编辑", r(8))
+        Assert.Contains("2 [ ] U003 | O'Neil 贸易 | 王五", r(12))
         Assert.Equal("张三" & vbLf & "钱七" & vbLf & "王五", Execute("select 联系人 from dbo_单位信息"))
     End Sub
 
     <Fact>
     Public Sub TheFlowCopyWindowShowsAllFlowsAtRowHeight30()
         Dim r As String() = Replies(Run(Invoices, "open 钱款流水（副）", "show 钱款流水（副）"))
-        Assert.Contains("== 钱款流水（副）_Table1: 4 rows, current -1, row height 30", r(2))
+        Assert.Contains("== 钱款流水（副）_Table1: 4 rows, current 0, row height 30", r(2))
     End Sub
 End Class

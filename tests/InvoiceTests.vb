@@ -3,15 +3,17 @@ Imports Xunit
 Public Class InvoiceTests
     <Fact>
     Public Sub TheInvoiceListFillsTheDetailWindowAndOpensTheEditor()
-        Dim r As String() = Replies(Run(Invoices, "edit 开票流水 0 备注 x", "select 开票流水 1", "select 开票流水 0", "show 开票流水明细窗口",
-            "close 开票流水明细窗口", "select 开票流水 1", "show 开票流水明细窗口", "dblclick 开票流水 0", "show vars", "close 开票编辑", "dblclick 开票流水 1", "show vars"))
-        Assert.StartsWith("refused: PrepareEdit", r(1))
-        Assert.Contains("subtotal 品名 (金额): 棉布 = 500; 麻布 = 100; total = 600", r(4))
-        Assert.Contains(" 0 [ ] HK3 | 2026-12-03 | 汇出 | 公账 | U002 | 东方布业 | 500 | KP1", r(4))
-        Assert.Contains("subtotal 开票流水单号 (流水金额): KP1 = 500; total = 500", r(4))
-        Assert.StartsWith("== window 开票流水明细窗口" & vbLf, r(7))
-        Assert.Contains("开票流水单据状态 = 编辑" & vbLf & "当前开票流水单号 = KP1", r(9))
-        Assert.Contains("开票流水单据状态 = 查看" & vbLf & "当前开票流水单号 = KP2", r(12))
+        Dim r As String() = Replies(Run(Invoices, "show 开票流水", "show 开票流水明细窗口", "edit 开票流水 0 备注 x", "select 开票流水 1", "show 开票流水明细窗口",
+            "close 开票流水明细窗口", "select 开票流水 0", "show 开票流水明细窗口", "dblclick 开票流水 0", "show vars", "close 开票编辑", "dblclick 开票流水 1", "show vars"))
+        Assert.Contains("开票流水: 2 rows, current 0,", r(1))
+        Assert.Contains("subtotal 品名 (金额): 棉布 = 500; 麻布 = 100; total = 600", r(2))
+        Assert.Contains(">0 [ ] HK3 | 2026-12-03 | 汇出 | 公账 | U002 | 东方布业 | 500 | KP1", r(2))
+        Assert.Contains("subtotal 开票流水单号 (流水金额): KP1 = 500; total = 500", r(2))
+        Assert.StartsWith("refused: PrepareEdit", r(3))
+        Assert.Contains("subtotal 品名 (金额): 丝绸 = 300; total = 300", r(5))
+        Assert.StartsWith("== window 开票流水明细窗口" & vbLf, r(8))
+        Assert.Contains("开票流水单据状态 = 编辑" & vbLf & "当前开票流水单号 = KP1", r(10))
+        Assert.Contains("开票流水单据状态 = 查看" & vbLf & "当前开票流水单号 = KP2", r(13))
     End Sub
 
     <Fact>
@@ -29,7 +31,7 @@ Public Class InvoiceTests
         Dim r As String() = Replies(Run(Invoices, "dblclick 开票流水 0", "show 开票编辑", "show vars", "close 开票编辑", "dblclick 开票流水 1", "show 开票编辑"))
         Assert.Contains("ComboBox1 = 开入" & vbLf & "DateTimePicker1 = 2026-12-05" & vbLf & "DropBox1 = U002" & vbLf & "TextBox1 = 东方布业" & vbLf & "TextBox2 = 开票进行中", r(2))
         Assert.Contains("TextBox4 = 进货", r(2))
-        Assert.Contains(" 0 [x] HK3 |", r(2))
+        Assert.Contains("0 [x] HK3 |", r(2))
         Assert.Contains(" 1 [ ] HK4 |", r(2))
         Assert.Contains("开票总金额 = 600", r(3))
         Assert.Contains("DropBox1 = U001 (disabled)", r(6))
@@ -39,16 +41,17 @@ Public Class InvoiceTests
 
     <Fact>
     Public Sub ChoosingTheUnitListsItsOpenFlows()
-        Dim r As String() = Replies(Run(Invoices, "menu 新增开票", "type 开票编辑 DropBox1 李", "show 下拉单位选择", "key 开票编辑 DropBox1 Down", "key 开票编辑 DropBox1 Enter", "show 开票编辑",
-            "type 开票编辑 DropBox1 华", "leave 开票编辑 DropBox1", "show 下拉单位选择", "show 开票编辑", "set 开票编辑 DropBox1 ZZZ", "show 开票编辑"))
-        Assert.Contains("1 rows, current -1, row height 20, filter 单位名称 Like '%李%' Or 联系人 Like '%李%'", r(3))
-        Assert.Contains("DropBox1 = U002" & vbLf & "TextBox1 = 东方布业", r(6))
+        Dim seed As String = Invoices & "insert into dbo_单位信息 (单位编号, 单位名称, 联系人) values ('U004','华美布行','赵六'); insert into dbo_钱款流水 (流水单号, 单位编号) values ('HK5','U004');"
+        Dim r As String() = Replies(Run(seed, "menu 新增开票", "type 开票编辑 DropBox1 华", "show 下拉单位选择", "key 开票编辑 DropBox1 Down", "key 开票编辑 DropBox1 Enter", "show 开票编辑",
+            "type 开票编辑 DropBox1 华", "leave 开票编辑 DropBox1", "show 下拉单位选择", "show 开票编辑", "type 开票编辑 DropBox1 Z", "key 开票编辑 DropBox1 Enter", "show 开票编辑"))
+        Assert.Contains("2 rows, current 0, row height 20, filter 单位名称 Like '%华%' Or 联系人 Like '%华%'", r(3))
+        Assert.Contains("DropBox1 = U004" & vbLf & "TextBox1 = 华美布行", r(6))
         Assert.Contains("开票编辑_Table1: 1 rows", r(6))
-        Assert.Contains(" 0 [ ] HK4 |", r(6))
+        Assert.Contains("0 [ ] HK5 |", r(6))
         Assert.Contains("== window 下拉单位选择 (closed)", r(9))
-        Assert.Contains("DropBox1 = U002 (typed U002华)" & vbLf & "TextBox1 = 东方布业", r(10))
-        Assert.Contains("TextBox1 = " & vbLf, r(12))
-        Assert.Matches("开票编辑_Table1: 3 rows[^=]*HK1[^=]*HK2[^=]*HK4", r(12))
+        Assert.Contains("DropBox1 = U004 (typed U004华)" & vbLf & "TextBox1 = 华美布行", r(10))
+        Assert.Contains("DropBox1 = U004华Z" & vbLf & "TextBox1 = " & vbLf, r(13))
+        Assert.Matches("开票编辑_Table1: 4 rows[^=]*HK1[^=]*HK2[^=]*HK4[^=]*HK5", r(13))
     End Sub
 
     <Fact>
@@ -81,11 +84,11 @@ Public Class InvoiceTests
 
     <Fact>
     Public Sub SubmitSavesTheInvoiceItsFlowsAndLines()
-        Dim r As String() = Replies(Run(Invoices, "menu 新增开票", "set 开票编辑 ComboBox1 开出", "type 开票编辑 DropBox1 华", "key 开票编辑 DropBox1 Down", "key 开票编辑 DropBox1 Enter",
+        Dim r As String() = Replies(Run(Invoices, "menu 新增开票", "set 开票编辑 ComboBox1 开出", "type 开票编辑 DropBox1 华联", "key 开票编辑 DropBox1 Enter",
             "check 开票编辑_Table1 0", "click 开票编辑 Button1", "edit 开票编辑_Table2 0 单价 4", "edit 开票编辑_Table2 0 数量 75", "click 开票编辑 Button3", "show 开票流水", "show 开票编辑"))
-        Assert.Contains(" 2 [ ] KP", r(11))
-        Assert.Contains(" | " & Today & " | 开出 | U001 | 华联纺织 | 预开 |", r(11))
-        Assert.StartsWith("== window 开票编辑 (closed)", r(12))
+        Assert.Contains("2 [ ] KP", r(10))
+        Assert.Contains(" | " & Today & " | 开出 | U001 | 华联纺织 | 预开 |", r(10))
+        Assert.StartsWith("== window 开票编辑 (closed)", r(11))
         Dim number As String = Execute("select 开票流水单号 from dbo_开票流水 where ID = 3")
         Assert.Equal("HK1|选中" & vbLf & "HK2|", Execute("select 流水单号, 选中 from dbo_钱款流水 where 开票流水单号 = '" & number & "' or 流水单号 = 'HK2'"))
         Assert.Equal("4|75|300", Execute("select 单价, 数量, 金额 from dbo_开票流水明细表 where 开票流水单号 = '" & number & "'"))

@@ -31,13 +31,12 @@ Public Class ProjectTests
     <Fact>
     Public Sub EnabledTableStylesShowOnlyTheirColumns()
         Dim output As String = Run(Invoices & "insert into 表格样式 (表名, 样式, 是否启用) values ('开票流水明细窗口_Table1','品名|80|金额|60',1),('开票流水明细窗口_Table2','流水单号|80',0),('开票流水','开票流水单号|100|状态|40',1);",
-            "close 开票流水明细窗口", "select 开票流水 1", "open 开票流水明细窗口", "select 开票流水 0", "show 开票流水明细窗口",
-            "open 表格样式", "show 表格样式", "select 表格样式 0", "click 表格样式 Button1", "show 开票流水", "show 表格样式")
+            "show 开票流水明细窗口", "select 开票流水 1", "open 表格样式", "show 表格样式", "click 表格样式 Button1", "show 开票流水", "show 表格样式")
         Dim r As String() = Replies(output)
-        Assert.Contains("     品名(80) | 金额(60)" & vbLf & " 0 [ ] 棉布 | 500" & vbLf & " 1 [ ] 麻布 | 100", r(5))
-        Assert.Contains("     流水单号 | 日期 | 流水方向", r(5))
-        Assert.Contains("1 rows, current -1, row height 20, filter 表名='开票流水'", r(7))
-        Assert.Contains("     开票流水单号(100) | 状态(40)" & vbLf, r(10))
-        Assert.Contains("== window 表格样式 (closed)", r(11))
+        Assert.Contains("     品名(80) | 金额(60)" & vbLf & ">0 [ ] 棉布 | 500" & vbLf & " 1 [ ] 麻布 | 100", r(1))
+        Assert.Contains("     流水单号 | 日期 | 流水方向", r(1))
+        Assert.Contains("1 rows, current 0, row height 20, filter 表名='开票流水'", r(4))
+        Assert.Contains("     开票流水单号(100) | 状态(40)" & vbLf, r(6))
+        Assert.Contains("== window 表格样式 (closed)", r(7))
     End Sub
 End Class

@@ -113,7 +113,7 @@ Namespace Foxtable
         Friend Function DeleteRow(r As DataRow) As Boolean
             Dim e As New DataRowEventArgs(r)
             Host.Raise(Name & ".BeforeDeleteDataRow", e)
-            If Not e.Cancel Then r.Sys.Delete()
+            If Not e.Cancel Then r.Sys.Delete() : View.Settle()
             Return Not e.Cancel
         End Function
 
@@ -144,6 +144,7 @@ Namespace Foxtable
             For Each r As System.Data.DataRow In Data.Select(filter)
                 r.Delete()
             Next
+            View.Settle()
         End Sub
 
         Public Function SQLGetComboListString(column As String, filter As String, sort As String) As String
@@ -158,6 +159,7 @@ Namespace Foxtable
                 r = Data.NewRow()
                 Data.Rows.Add(r)
             Next
+            View.Settle()
             Return New DataRow(Me, r)
         End Function
     End Class
@@ -190,6 +192,7 @@ Namespace Foxtable
 
         Friend Sub Reject()
             If Sys.RowState <> DataRowState.Detached Then Sys.RejectChanges()
+            Owner.View.Settle()
         End Sub
 
         Friend Sub Delete()
@@ -254,6 +257,13 @@ Namespace Foxtable
         Friend Sub Reset()
             Cache.Clear()
             _current = Nothing
+            Settle()
+        End Sub
+
+        ''' <summary>As in a grid, a table that shows rows has a current row: when its own is no longer
+        ''' shown, the first shown row becomes current (a move). Nothing moves while the project opens.</summary>
+        Friend Sub Settle()
+            If Not Host.Opening AndAlso Current Is Nothing Then Position = 0
         End Sub
 
         Public Sub Fill(sql As String, source As String, Optional isQuery As Boolean = False)
@@ -266,6 +276,7 @@ Namespace Foxtable
             End Get
             Set(value As String)
                 _filter = If(value, "")
+                Settle()
             End Set
         End Property
 

@@ -95,6 +95,7 @@ Namespace Foxtable
         Friend Shared ReadOnly Sources As New Dictionary(Of String, String())
         Private Shared ReadOnly Connections As New Dictionary(Of String, SqliteConnection)
         Private Shared ProjectPath As String
+        Friend Shared Opening As Boolean
         Private Shared Input As TextReader
         Private Shared Output As TextWriter
 
@@ -134,6 +135,7 @@ Namespace Foxtable
                 d.Clear()
             Next
             CurrentTable = Nothing
+            Opening = True
             Dim mainName As String = Nothing, tableLines As New List(Of String()), locked As New List(Of String)
             For Each raw As String In File.ReadAllLines(ProjectPath & "project.txt")
                 Dim w As String() = raw.Trim().Split(New Char() {" "c}, 5, StringSplitOptions.RemoveEmptyEntries)
@@ -173,6 +175,10 @@ Namespace Foxtable
             Next
             Raise("Project.AfterOpenProject", Nothing)
             MainTable = Tables(mainName)
+            Opening = False
+            For Each t As Table In Tables
+                t.Settle()
+            Next
         End Sub
 
         Private Shared Function Handler(part As String, name As String) As MethodInfo
