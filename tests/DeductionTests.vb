@@ -45,6 +45,22 @@ Public Class DeductionTests
     End Sub
 
     <Fact>
+    Public Sub AnInvoiceWithTwoLinesIsCopiedWholeAndStaysClaimedWhileOneLineIsTicked()
+        Dim seed As String = Invoices & "insert into dbo_开票流水 (开票流水单号, 日期, 方向, 单位编号) values ('KP3','2026-12-07','开入','U002');" &
+            "insert into dbo_开票流水明细表 (开票流水单号, 发票号码, 品名, 金额) values ('KP3','F005','棉布',50),('KP3','F005','麻布',20);"
+        Dim r As String() = Replies(Run(seed, "menu 新增抵扣", "check 抵扣流水_Table1 2", "check 抵扣流水_Table1 3", "click 抵扣流水 Button1", "show 抵扣流水_Table2", "check 抵扣流水_Table1 3", "click 抵扣流水 Button3"))
+        Assert.Matches("抵扣流水_Table2: 2 rows[^=]* F005 [^=]* 棉布 [^=]* F005 [^=]* 麻布 ", r(5))
+        Assert.Matches("^dk\d{14}已抵扣\ndk\d{14}已抵扣$", Execute("select 抵扣状态 from dbo_开票流水明细表 where 发票号码 = 'F005'"))
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheUnitWindowWithNoUnitLocksItAgain()
+        Dim r As String() = Replies(Run("delete from dbo_单位信息;", "open 单位信息", "close 单位信息", "add dbo_单位信息"))
+        Assert.Equal("", r(2))
+        Assert.StartsWith("refused: dbo_单位信息 不允许编辑", r(3))
+    End Sub
+
+    <Fact>
     Public Sub SavingClaimsTheTickedInvoices()
         Dim r As String() = Replies(Run(Invoices, "menu 新增抵扣", "check 抵扣流水_Table1 0", "click 抵扣流水 Button1", "click 抵扣流水 Button3", "show 抵扣流水"))
         Assert.Matches("^F001\|dk\d{14}已抵扣\nF003\|$", Execute("select 发票号码, 抵扣状态 from dbo_开票流水明细表 where 开票流水单号 = 'KP1'"))

@@ -71,7 +71,7 @@ Public Class InvoiceTests
     Public Sub LinesDeriveAmountsAndTotalThisInvoice()
         Dim r As String() = Replies(Run(Invoices, "menu 新增开票", "click 开票编辑 Button1", "edit 开票编辑_Table2 0 单价 4", "edit 开票编辑_Table2 0 数量 25", "show 开票编辑_Table2", "show vars",
             "edit 开票编辑_Table2 0 单价 5", "show 开票编辑_Table2", "edit 开票编辑_Table2 0 数量 10", "show 开票编辑_Table2", "edit 开票编辑_Table2 0 单价 3", "show 开票编辑_Table2",
-            "click 开票编辑 Button1", "edit 开票编辑_Table2 1 金额 50", "show vars", "click 开票编辑 Button2", "show vars"))
+            "click 开票编辑 Button1", "edit 开票编辑_Table2 1 金额 50", "show vars", "click 开票编辑 Button2", "show vars", "edit 开票编辑_Table2 0 单价 0", "show 开票编辑_Table2"))
         Assert.Contains("|  |  | 4 | 25 | 100 |", r(5))
         Assert.Contains("开票总金额 = 100", r(6))
         Assert.Contains("|  |  | 5 | 20 | 100 |", r(8))
@@ -80,6 +80,7 @@ Public Class InvoiceTests
         Assert.Contains("| 100 |", r(12))
         Assert.Contains("开票总金额 = 150", r(15))
         Assert.Contains("开票总金额 = 100", r(17))
+        Assert.Contains("|  |  | 0 | 33.33", r(19))
     End Sub
 
     <Fact>

@@ -102,4 +102,11 @@ Public Class PaymentTests
         Assert.Contains("dbo_钱款流水: 8 rows", r(4))
         Assert.Equal("8", Execute("select count(*) from dbo_钱款流水"))
     End Sub
+
+    <Fact>
+    Public Sub TheWindowOpensAndClosesWithNoFlows()
+        Dim r As String() = Replies(Run("", "open 钱款流水", "close 钱款流水", "show 钱款流水"))
+        Assert.Equal("", r(1) & r(2))
+        Assert.StartsWith("== window 钱款流水 (closed)", r(3))
+    End Sub
 End Class

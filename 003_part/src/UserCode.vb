@@ -10,11 +10,11 @@ Public Module UserCode
 
       If e.DataCol.Name = "单价"Or e.DataCol.Name = "数量" Then
          ' A positive amount stays fixed and the other field is derived, e.g. amount 100, price 4
-         ' gives quantity 25.
+         ' gives quantity 25. A zero price or quantity derives nothing.
          If e.DataRow("金额")>0 Then
-            If e.DataCol.Name = "单价" Then
+            If e.DataCol.Name = "单价" AndAlso e.DataRow("单价")>0 Then
                e.DataRow("数量") = e.DataRow("金额")/e.DataRow("单价")
-            ElseIf   e.DataCol.Name = "数量"   Then 
+            ElseIf   e.DataCol.Name = "数量" AndAlso e.DataRow("数量")>0 Then 
                e.DataRow("单价") = e.DataRow("金额")/e.DataRow("数量")
             End IF
          Else

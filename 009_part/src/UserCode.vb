@@ -43,7 +43,7 @@ Public Module UserCode
     Public Sub DoubleClick(ByVal e As Foxtable.CellClickEventArgs)
         Dim p As Foxtable.WinForm.DropDownBox = e.Form.Controls("DropBox1")
         Dim tb As Foxtable.WinForm.TextBox = e.Form.Controls("tb2")
-        Tables("钱款流水_Table1").Filter = "单位编号='" & e.Row("单位编号") & "'"
+        Tables("钱款流水_Table1").Filter = "单位编号='" & Replace(e.Row("单位编号"), "'", "''") & "'"
         ' Stores the unit that BeforeCheckRow later requires to be non-empty before any row can be
         ' ticked.
         Vars.Var("钱款流水当前行")("单位编号") = e.Row("单位编号")

@@ -30,7 +30,7 @@ Public Module UserCode
             OO_00oOO.Tables("钱款流水_Table1").Fill("select * from dbo_钱款流水 where (流水方向='应收' or 流水方向='应付') and 应收款状态 like '%选中%' and 备注 like '%" & SqlEscape(OO_00oOO.Vars.Var("钱款流水当前行")("流水单号")) & "%'", "LiteInvoiceNew2024", False)
         End If
         ' Once issued, every input is locked so the selection cannot change.
-        If OO_00oOO.Tables("dbo_钱款流水").Current("状态") = "已出票" Then
+        If OO_00oOO.Tables("dbo_钱款流水").Current IsNot Nothing AndAlso OO_00oOO.Tables("dbo_钱款流水").Current("状态") = "已出票" Then
             dbox_1.Enabled = False
             dbox_2.Enabled = False
             txtb.Enabled = False
@@ -58,8 +58,8 @@ Public Module UserCode
         Next
     End Sub
     Public Sub AZJgrWOvbiWzUTg37(ByVal e As Foxtable.FormEventArgs) '撤销编辑
-        ' Discards unsaved edits of the current row.
-        OO_00oOO.Tables("dbo_钱款流水").Current.Reject()
+        ' Discards unsaved edits of the current row, if there is one.
+        If OO_00oOO.Tables("dbo_钱款流水").Current IsNot Nothing Then OO_00oOO.Tables("dbo_钱款流水").Current.Reject()
     End Sub
 
 #End Region
@@ -84,7 +84,7 @@ Public Module UserCode
             t.Filter = ""
         Else
             ' Matches the typed text anywhere in the name or contact.
-            txt = "'%" & txt & "%'"
+            txt = "'%" & SqlEscape(txt) & "%'"
             t.Filter = "单位名称 Like " & txt & " Or 联系人 Like " & txt
         End If
     End Sub
@@ -172,8 +172,9 @@ Public Module UserCode
                 OO_00oOO.DataTables("dbo_开票流水明细表").SQLReplaceFor("抵扣状态", OO_00oOO.Vars.Var("当前抵扣流水单号") & "已抵扣", "发票号码='" & SqlEscape(row("发票号码")) & "'", False)
             Else
                 ' Unchecked lines get their mark cleared, which releases them for another
-                ' deduction.
-                OO_00oOO.DataTables("dbo_开票流水明细表").SQLReplaceFor("抵扣状态", "", "发票号码='" & SqlEscape(row("发票号码")) & "'", False)
+                ' deduction, unless a ticked line of the same invoice (抵扣状态 mirrors the tick)
+                ' keeps it.
+                If OO_00oOO.Tables("抵扣流水_Table1").FindRow("发票号码='" & SqlEscape(row("发票号码")) & "' and 抵扣状态 <> ''") < 0 Then OO_00oOO.DataTables("dbo_开票流水明细表").SQLReplaceFor("抵扣状态", "", "发票号码='" & SqlEscape(row("发票号码")) & "'", False)
             End If
         Next
         OO_00oOO.Tables("抵扣流水_Table2").Save()
@@ -189,13 +190,15 @@ Public Module UserCode
     Public Sub AgK6AXxj7MQmo9CbZ(ByVal e As Foxtable.ControlEventArgs) '选中抵扣 代码
 
         Dim n As Integer = 0
+        Dim existing As Integer = OO_00oOO.Tables("抵扣流水_Table2").Rows.Count
         Dim row As Row
         For Each row In OO_00oOO.Tables("抵扣流水_Table1").Rows
             If row.Checked Then
-                ' FindRow returns -1 when there is no match. Exit Sub stops the loop, but rows
-                ' already added earlier in this pass stay in Table2.
+                ' FindRow returns -1 when there is no match; only rows there before this pass
+                ' count. Exit Sub stops the loop, but rows already added earlier in this pass
+                ' stay in Table2.
                 Dim va_2 As Integer = OO_00oOO.Tables("抵扣流水_Table2").FindRow("发票号码='" & row("发票号码") & "'")
-                If va_2 >= 0 Then
+                If va_2 >= 0 AndAlso va_2 < existing Then
                     MessageBox.Show("这张发票已经勾选抵扣")
                     Exit Sub
                 End If
@@ -260,8 +263,8 @@ Public Module UserCode
         OO_00oOO.Tables("dbo_单位信息").AllowEdit = True
     End Sub
     Public Sub AX3e8yVCdcdiioLx3(ByVal e As Foxtable.FormEventArgs) '取消编辑
-        ' Discards the edits and locks the table again.
-        OO_00oOO.Tables("dbo_单位信息").Current.Reject()
+        ' Discards the edits, if there is a current row, and locks the table again.
+        If OO_00oOO.Tables("dbo_单位信息").Current IsNot Nothing Then OO_00oOO.Tables("dbo_单位信息").Current.Reject()
         OO_00oOO.Tables("dbo_单位信息").AllowEdit = False
     End Sub
 
@@ -529,7 +532,7 @@ Public Module UserCode
             If box.Text = "" Then
                 t.Filter = ""
             Else
-                Dim s As String = "'%" & box.Text & "%'"
+                Dim s As String = "'%" & SqlEscape(box.Text) & "%'"
                 t.Filter = "单位名称 Like " & s & " Or 联系人 Like " & s
             End If
         End If
@@ -572,7 +575,7 @@ Public Module UserCode
         If txt = "" Then
             t.Filter = ""
         Else
-            txt = "'%" & txt & "%'"
+            txt = "'%" & SqlEscape(txt) & "%'"
             t.Filter = "单位名称 Like " & txt & " Or 联系人 Like " & txt
         End If
         ' Focus goes back to the box so further typing keeps filtering.
@@ -722,7 +725,7 @@ Public Module UserCode
         Dim row As Foxtable.DataRow
         Dim txtb_2 As WinForm.TextBox = e.Form.Controls("TextBox1")
         If OO_00oOO.Vars.Var("开票流水单据状态") <> "查看" Then
-            row = OO_00oOO.DataTables("dbo_单位信息").Find("单位编号='" & txtb_1.Value & "'", "", 0)
+            row = OO_00oOO.DataTables("dbo_单位信息").Find("单位编号='" & SqlEscape(txtb_1.Value) & "'", "", 0)
             If row Is Nothing = False Then
 
                 txtb_2.Value = row("单位名称")
@@ -768,7 +771,7 @@ Public Module UserCode
             If box.Text = "" Then
                 t.Filter = ""
             Else
-                Dim s As String = "'%" & box.Text & "%'"
+                Dim s As String = "'%" & SqlEscape(box.Text) & "%'"
                 t.Filter = "单位名称 Like " & s & " Or 联系人 Like " & s
             End If
         End If
@@ -825,7 +828,7 @@ Public Module UserCode
         ' nx sums only rows whose 应收款状态 is exactly 选中. Rows already marked 选中-已收 are not counted
         ' again.
         Dim nx As Double = t.Compute("sum(流水金额)", "应收款状态='选中'")
-        If nx - n2 = 0 Then
+        If Math.Round(nx - n2, 2) = 0 Then
             Dim row As Foxtable.Row
             For Each row In t.Rows
                 If row("应收款状态") = "选中" Then
@@ -843,7 +846,7 @@ Public Module UserCode
 
 
         ElseIf nx - n2 > 0 And nx > 0 Then
-            Dim dr As DialogResult = MessageBox.Show("汇款金额大于应收应付金额，是否继续？", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+            Dim dr As DialogResult = MessageBox.Show("汇款金额小于应收应付金额，是否继续？", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             If dr = DialogResult.Yes Then
 
                 Dim row As Foxtable.Row
@@ -885,7 +888,7 @@ Public Module UserCode
                 Exit Sub
             End If
         ElseIf nx - n2 < 0 And nx > 0 Then
-            Dim dr As DialogResult = MessageBox.Show("汇款金额小于应收应付金额，是否继续？", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+            Dim dr As DialogResult = MessageBox.Show("汇款金额大于应收应付金额，是否继续？", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             If dr = DialogResult.Yes Then
 
                 Dim row As Foxtable.Row

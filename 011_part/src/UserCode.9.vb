@@ -20,7 +20,7 @@ Partial Public Module UserCode
         ' = 500.
         Dim b As Double = t.Compute("sum(流水金额)", "应收款状态='选中'")
 
-        If b - a = 0 Then
+        If Math.Round(b - a, 2) = 0 Then
             For Each r As Row In t.Rows
                 If r.Item("应收款状态") = "选中" Then
                     ' This appended number is what view mode searches remarks for.

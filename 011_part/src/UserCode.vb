@@ -32,7 +32,7 @@ Partial Public Module UserCode
         End If
 
         ' A settled entry (已出票) opens with every input disabled.
-        If Tables("dbo_钱款流水").Current.Item("状态") = "已出票" Then
+        If Tables("dbo_钱款流水").Current IsNot Nothing AndAlso Tables("dbo_钱款流水").Current.Item("状态") = "已出票" Then
             cb.Enabled = False
             cb1.Enabled = False
             db1.Enabled = False

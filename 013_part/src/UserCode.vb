@@ -54,12 +54,14 @@ Public Module UserCode
     Sub AgK6AXxj7MQmo9CbZ(e As Foxtable.ControlEventArgs)
 
         Dim DKS As Integer = 0
+        Dim existing As Integer = Tables("抵扣流水_Table2").Rows.Count
         For Each r As Foxtable.Row In Tables("抵扣流水_Table1").Rows
             If r.Checked Then
-                ' On the first duplicate invoice the loop stops, but rows already added stay in
-                ' Table2.
+                ' Only rows that were in Table2 before this pass count, so every ticked line of one
+                ' invoice is copied. On the first duplicate invoice the loop stops, but rows
+                ' already added stay in Table2.
                 Dim h As Integer = Tables("抵扣流水_Table2").FindRow("发票号码='" & QuoteText(r("发票号码")) & "'")
-                If h >= 0 Then
+                If h >= 0 AndAlso h < existing Then
                     MessageBox.Show("这张发票已经勾选抵扣")
                     Return
                 End If
@@ -105,9 +107,10 @@ Public Module UserCode
         For Each r As Foxtable.Row In Tables("抵扣流水_Table1").Rows
             If r.Checked Then
                 ' Status is keyed by invoice number, so every detail line with that number gets
-                ' it. Unchecked lines are cleared, which releases them from this batch.
+                ' it. An unchecked line clears it, which releases the invoice from this batch,
+                ' unless a ticked line of the same invoice (抵扣状态 mirrors the tick) keeps it.
                 DataTables("dbo_开票流水明细表").SQLReplaceFor("抵扣状态", Vars("当前抵扣流水单号") & "已抵扣", "发票号码='" & QuoteText(r("发票号码")) & "'", False)
-            Else
+            ElseIf Tables("抵扣流水_Table1").FindRow("发票号码='" & QuoteText(r("发票号码")) & "' and 抵扣状态 <> ''") < 0 Then
                 DataTables("dbo_开票流水明细表").SQLReplaceFor("抵扣状态", "", "发票号码='" & QuoteText(r("发票号码")) & "'", False)
             End If
         Next
