@@ -5,7 +5,7 @@ Partial Public Module UserCode
 
 
     ''' <summary>
-    ''' 文本改变
+    ''' 失去焦点
     ''' </summary>
     ''' <param name="e">可用于取消的引发事件的事件参数</param>
     Public Sub A8okVzajxTOOURV6E(ByVal e As ControlEventArgs)

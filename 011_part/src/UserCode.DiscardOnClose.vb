@@ -4,7 +4,7 @@ Partial Public Module UserCode
 
 
     ''' <summary>
-    ''' 窗体打开
+    ''' 窗体关闭
     ''' </summary>
     ''' <param name="e">可用于取消打开窗体等操作</param>
     Public Sub AZJgrWOvbiWzUTg37(ByVal e As FormEventArgs)

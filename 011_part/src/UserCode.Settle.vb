@@ -6,7 +6,7 @@ Partial Public Module UserCode
 
 
     ''' <summary>
-    ''' 值改变
+    ''' 单击
     ''' </summary>
     ''' <param name="e">可用于取消的引发事件的事件参数</param>
     Public Sub AVS0wBnQ4blDbkG5x(ByVal e As ControlEventArgs)
