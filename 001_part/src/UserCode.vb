@@ -31,15 +31,15 @@ Public Module UserCode
 
         Dim Textbox5 As WinForm.TextBox
         Textbox5 = e.Form.Controls("TextBox5")
-        Textbox5.Text = CType(Tables("开票编辑_Table1").Compute("sum(流水金额)", "选中='选中'"), String)
+        Textbox5.Text = Tables("开票编辑_Table1").Compute("sum(流水金额)", "选中='选中'")
 
     End Sub
     Public Sub DoubleClick(ByVal e As CellClickEventArgs)
 
         Dim DropBox1 As WinForm.DropDownBox
-        DropBox1 = CType(e, RowColEventArgs).Form.Controls("DropBox1")
+        DropBox1 = e.Form.Controls("DropBox1")
 
-        DropBox1.Value = CType(e, RowColEventArgs).Row("单位编号")
+        DropBox1.Value = e.Row("单位编号")
 
     End Sub
 

@@ -42,7 +42,7 @@ Public Module UserCode
 
         For Each row In OO_00oOO.Tables("钱款流水_Table1")
             ' Contains also matches 选中-已收, so settled rows show as checked.
-            row.Checked = CBool(row("应收款状态").contains("选中"))
+            row.Checked = row("应收款状态").contains("选中")
         Next
 
         OO_00oOO.Functions.Execute("设置表格样式", "钱款流水_Table1")
@@ -403,7 +403,7 @@ Public Module UserCode
         Dim dbox As WinForm.ComboBox = e.Form.Controls("ComboBox1")
         Dim txtb_5 As WinForm.TextBox = e.Form.Controls("TextBox4")
 
-        Dim var_dpzje As Double = CType(OO_00oOO.Tables("开票编辑_Table1").Compute("sum(流水金额)", "选中='选中'"), Double)
+        Dim var_dpzje As Double = OO_00oOO.Tables("开票编辑_Table1").Compute("sum(流水金额)", "选中='选中'")
         ' var_cha is the invoice total minus the selected payments. With lines totalling 1000 and
         ' selected payments of 800, var_cha is 200 and a receivable or payable of 200 is booked.
         ' With selected payments of 1200, var_cha is -200 and a remittance of 200 is booked in the
@@ -526,7 +526,7 @@ Public Module UserCode
 
 #Region "开票编辑 责任链模式 选择单位后确定下拉view按输入过滤条件"
     Public Sub AT0tHkAPpn2mdO8fK(ByVal e As Foxtable.ControlEventArgs) ' 单位编号 输入时过滤下拉单位
-        Dim box As Foxtable.WinForm.DropDownBox = CType(e.Sender, Foxtable.WinForm.DropDownBox)
+        Dim box As Foxtable.WinForm.DropDownBox = e.Sender
         If box.DroppedDown Then
             Dim t As Table = OO_00oOO.Tables("下拉单位选择_Table1")
             If box.Text = "" Then
@@ -539,14 +539,14 @@ Public Module UserCode
 
     End Sub
     Public Sub A8okVzajxTOOURV6E(ByVal e As Foxtable.ControlEventArgs) ' 单位编号 失去焦点代码()
-        Dim box As Foxtable.WinForm.DropDownBox = CType(e.Sender, Foxtable.WinForm.DropDownBox)
+        Dim box As Foxtable.WinForm.DropDownBox = e.Sender
         If box.DroppedDown Then
             box.CloseDropdown(False)
         End If
 
     End Sub
     Public Sub A1HQVTuZpWfZMPl8K(ByVal e As Foxtable.ControlKeyPressEventArgs) ' 单位编号 按键时打开下拉
-        Dim box As Foxtable.WinForm.DropDownBox = CType(e.Sender, Foxtable.WinForm.DropDownBox)
+        Dim box As Foxtable.WinForm.DropDownBox = e.Sender
         If Not box.DroppedDown Then
             ' Any key opens the list, so the text filter, which runs only while the list is
             ' dropped down, applies at once.
@@ -554,7 +554,7 @@ Public Module UserCode
         End If
     End Sub
     Public Sub AbTuS7AiXEDSgzC9x(ByVal e As Foxtable.ControlKeyEventArgs) ' 单位编号 上下键移动下拉选择
-        Dim box As Foxtable.WinForm.DropDownBox = CType(e.Sender, Foxtable.WinForm.DropDownBox)
+        Dim box As Foxtable.WinForm.DropDownBox = e.Sender
         If box.DroppedDown Then
             Dim t As Table = OO_00oOO.Tables("下拉单位选择_Table1")
             If e.KeyCode = Keys.Up Then
@@ -765,7 +765,7 @@ Public Module UserCode
 
 #Region "开票编辑责任链 单位编号 提示确定下拉view按输入过滤条件"
     Public Sub AKbYJDyOn9St1JBrr(ByVal e As Foxtable.ControlEventArgs) ' 单位编号 输入时过滤下拉单位
-        Dim box As Foxtable.WinForm.DropDownBox = CType(e.Sender, Foxtable.WinForm.DropDownBox)
+        Dim box As Foxtable.WinForm.DropDownBox = e.Sender
         If box.DroppedDown Then
             Dim t As Table = OO_00oOO.Tables("下拉单位选择_Table1")
             If box.Text = "" Then
@@ -778,20 +778,20 @@ Public Module UserCode
 
     End Sub
     Public Sub AQh7ozhk8zLqLLXt8(ByVal e As Foxtable.ControlEventArgs) ' 单位编号 失去焦点代码()
-        Dim box As Foxtable.WinForm.DropDownBox = CType(e.Sender, Foxtable.WinForm.DropDownBox)
+        Dim box As Foxtable.WinForm.DropDownBox = e.Sender
         If box.DroppedDown Then
             box.CloseDropdown(False)
         End If
 
     End Sub
     Public Sub AAF0maldnIcX2ezto(ByVal e As Foxtable.ControlKeyPressEventArgs) ' 单位编号 按键时打开下拉
-        Dim box As Foxtable.WinForm.DropDownBox = CType(e.Sender, Foxtable.WinForm.DropDownBox)
+        Dim box As Foxtable.WinForm.DropDownBox = e.Sender
         If Not box.DroppedDown Then
             box.OpenDropDown()
         End If
     End Sub
     Public Sub AdXrYttArwMVHR4Xo(ByVal e As Foxtable.ControlKeyEventArgs) ' 单位编号 上下键移动下拉选择
-        Dim box As Foxtable.WinForm.DropDownBox = CType(e.Sender, Foxtable.WinForm.DropDownBox)
+        Dim box As Foxtable.WinForm.DropDownBox = e.Sender
         If box.DroppedDown Then
             Dim t As Table = OO_00oOO.Tables("下拉单位选择_Table1")
             If e.KeyCode = Keys.Up Then
@@ -823,7 +823,7 @@ Public Module UserCode
         Dim t As Table = OO_00oOO.Tables("钱款流水_Table1")
         Dim dbo As WinForm.NumericComboBox = e.Form.Controls("NumericComboBox1")
 
-        Dim n2 As Double = CDbl(dbo.Value)
+        Dim n2 As Double = dbo.Value
 
         ' nx sums only rows whose 应收款状态 is exactly 选中. Rows already marked 选中-已收 are not counted
         ' again.

@@ -28,7 +28,7 @@ Partial Public Module UserCode
         ElseIf Vars.Var("钱款流水当前行状态") = "查看" Then
             ' View mode finds items by this entry's number inside the remark, where settlement
             ' appends it. Quotes are doubled so the number cannot end the SQL string.
-            Tables("钱款流水_Table1").Fill("select * from dbo_钱款流水 where (流水方向='应收' or 流水方向='应付') and 应收款状态 like '%选中%' and 备注 like '%" & Replace(CStr(Vars.Var("钱款流水当前行")("流水单号") & ""), "'", "''") & "%'", "LiteInvoiceNew2024", False)
+            Tables("钱款流水_Table1").Fill("select * from dbo_钱款流水 where (流水方向='应收' or 流水方向='应付') and 应收款状态 like '%选中%' and 备注 like '%" & Replace(Vars.Var("钱款流水当前行")("流水单号") & "", "'", "''") & "%'", "LiteInvoiceNew2024", False)
         End If
 
         ' A settled entry (已出票) opens with every input disabled.

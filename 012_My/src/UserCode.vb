@@ -18,7 +18,7 @@ Public Module UserCode
         If e.Form.DropTable IsNot Nothing Then
             e.Form.DropTable.FinishEditing()
         Else
-            DirectCast(e.Form.DropDownBox, Foxtable.WinForm.Control).WriteValue()
+            e.Form.DropDownBox.WriteValue()
         End If
     End Sub
 
