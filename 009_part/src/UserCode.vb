@@ -41,8 +41,6 @@ Public Module UserCode
     End Sub
 
     Public Sub DoubleClick(ByVal e As Foxtable.CellClickEventArgs)
-        Dim p As Foxtable.WinForm.DropDownBox = e.Form.Controls("DropBox1")
-        Dim tb As Foxtable.WinForm.TextBox = e.Form.Controls("tb2")
         Tables("钱款流水_Table1").Filter = "单位编号='" & Replace(e.Row("单位编号"), "'", "''") & "'"
         ' Stores the unit that BeforeCheckRow later requires to be non-empty before any row can be
         ' ticked.

@@ -117,9 +117,7 @@ Public Module UserCode
         If OO_00oOO.Vars.Var("当前抵扣流水状态") = "新增" Then
             ' The number is "dk" followed by the current time to the second, in the form
             ' yyyyMMddHHmmss.
-            Dim date_1 = Format(DateTime.Now, "yyyyMMddHHmmss")
-            Dim var_fpdksn = "dk" & date_1
-            OO_00oOO.Vars.Var("当前抵扣流水单号") = var_fpdksn
+            OO_00oOO.Vars.Var("当前抵扣流水单号") = "dk" & Format(DateTime.Now, "yyyyMMddHHmmss")
 
             ' New deductions list only received (开入) invoice lines that no deduction has claimed.
             OO_00oOO.Tables("抵扣流水_Table1").Fill("select 日期,单位编号,单位名称,dbo_开票流水.状态,方向,发票号码,品名,单价,数量,金额,抵扣状态 from dbo_开票流水 left join dbo_开票流水明细表 on dbo_开票流水.开票流水单号=dbo_开票流水明细表.开票流水单号 where (抵扣状态 is null or 抵扣状态 ='') and  方向='开入'", "LiteInvoiceNew2024", True)
@@ -398,8 +396,6 @@ Public Module UserCode
         Dim txtb As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
         Dim txtb_1 As WinForm.DropDownBox = e.Form.Controls("DropBox1")
         Dim txtb_2 As WinForm.TextBox = e.Form.Controls("TextBox1")
-        Dim txtb_3 As WinForm.TextBox = e.Form.Controls("TextBox2")
-        Dim txtb_4 As WinForm.TextBox = e.Form.Controls("TextBox3")
         Dim dbox As WinForm.ComboBox = e.Form.Controls("ComboBox1")
         Dim txtb_5 As WinForm.TextBox = e.Form.Controls("TextBox4")
 
@@ -611,7 +607,6 @@ Public Module UserCode
         Dim txtb_1 As WinForm.DropDownBox = e.Form.Controls("DropBox1")
         Dim txtb_2 As WinForm.TextBox = e.Form.Controls("TextBox1")
         Dim txtb_3 As WinForm.TextBox = e.Form.Controls("TextBox2")
-        Dim txtb_4 As WinForm.TextBox = e.Form.Controls("TextBox3")
         Dim dbox As WinForm.ComboBox = e.Form.Controls("ComboBox1")
         Dim txtb_5 As WinForm.TextBox = e.Form.Controls("TextBox4")
 
@@ -684,13 +679,7 @@ Public Module UserCode
 
 #Region "开票编辑删除开票流水"
     Public Sub AJCS1DXMB4LdhtGlg(ByVal e As Foxtable.ControlEventArgs) '撤销出票 恢复开票进行中
-        Dim txtb As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
-        Dim txtb_1 As WinForm.DropDownBox = e.Form.Controls("DropBox1")
-        Dim txtb_2 As WinForm.TextBox = e.Form.Controls("TextBox1")
         Dim txtb_3 As WinForm.TextBox = e.Form.Controls("TextBox2")
-        Dim txtb_4 As WinForm.TextBox = e.Form.Controls("TextBox3")
-        Dim dbox As WinForm.ComboBox = e.Form.Controls("ComboBox1")
-        Dim txtb_5 As WinForm.TextBox = e.Form.Controls("TextBox4")
         ' Only the 查看 state rolls the invoice back to 开票进行中. In other states this button just
         ' reloads and closes.
         If OO_00oOO.Vars.Var("开票流水单据状态") = "查看" Then
