@@ -13,13 +13,13 @@ Public Module UserCode
 
 #Region "开票编辑"
     Public Sub AQU6yoftJsrCpoLsu(ByVal e As Foxtable.FormEventArgs) '钱款流水单据选择窗口加载 填充应收应付流水 设置选中状态
-        Dim dbox_1 As WinForm.ComboBox = e.Form.Controls("ComboBox2")
-        Dim dbox_2 As WinForm.ComboBox = e.Form.Controls("ComboBox3")
-        Dim txtb As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
-        Dim txtb_1 As WinForm.DropDownBox = e.Form.Controls("DropBox1")
-        Dim nbox As WinForm.NumericComboBox = e.Form.Controls("NumericComboBox1")
-        Dim table_1 As WinForm.Table = e.Form.Controls("Table1")
-        Dim txtb_2 As WinForm.TextBox = e.Form.Controls("TextBox1")
+        Dim directionBox As WinForm.ComboBox = e.Form.Controls("ComboBox2")
+        Dim methodBox As WinForm.ComboBox = e.Form.Controls("ComboBox3")
+        Dim datePicker As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
+        Dim unitBox As WinForm.DropDownBox = e.Form.Controls("DropBox1")
+        Dim amountBox As WinForm.NumericComboBox = e.Form.Controls("NumericComboBox1")
+        Dim itemsTable As WinForm.Table = e.Form.Controls("Table1")
+        Dim unitNameBox As WinForm.TextBox = e.Form.Controls("TextBox1")
 
         Dim row As Row
         If OO_00oOO.Vars.Var("钱款流水当前行状态") = "新增" Then
@@ -31,13 +31,13 @@ Public Module UserCode
         End If
         ' Once issued, every input is locked so the selection cannot change.
         If OO_00oOO.Tables("dbo_钱款流水").Current IsNot Nothing AndAlso OO_00oOO.Tables("dbo_钱款流水").Current("状态") = "已出票" Then
-            dbox_1.Enabled = False
-            dbox_2.Enabled = False
-            txtb.Enabled = False
-            txtb_1.Enabled = False
-            nbox.Enabled = False
-            table_1.Enabled = False
-            txtb_2.Enabled = False
+            directionBox.Enabled = False
+            methodBox.Enabled = False
+            datePicker.Enabled = False
+            unitBox.Enabled = False
+            amountBox.Enabled = False
+            itemsTable.Enabled = False
+            unitNameBox.Enabled = False
         End If
 
         For Each row In OO_00oOO.Tables("钱款流水_Table1")
@@ -187,7 +187,7 @@ Public Module UserCode
     ''选择发票
     Public Sub AgK6AXxj7MQmo9CbZ(ByVal e As Foxtable.ControlEventArgs) '选中抵扣 代码
 
-        Dim n As Integer = 0
+        Dim copied As Integer = 0
         Dim existing As Integer = OO_00oOO.Tables("抵扣流水_Table2").Rows.Count
         Dim row As Row
         For Each row In OO_00oOO.Tables("抵扣流水_Table1").Rows
@@ -195,36 +195,36 @@ Public Module UserCode
                 ' FindRow returns -1 when there is no match; only rows there before this pass
                 ' count. Exit Sub stops the loop, but rows already added earlier in this pass
                 ' stay in Table2.
-                Dim va_2 As Integer = OO_00oOO.Tables("抵扣流水_Table2").FindRow("发票号码='" & row("发票号码") & "'")
-                If va_2 >= 0 AndAlso va_2 < existing Then
+                Dim found As Integer = OO_00oOO.Tables("抵扣流水_Table2").FindRow("发票号码='" & row("发票号码") & "'")
+                If found >= 0 AndAlso found < existing Then
                     MessageBox.Show("这张发票已经勾选抵扣")
                     Exit Sub
                 End If
-                n = n + 1
-                Dim row_1 As Row = OO_00oOO.Tables("抵扣流水_Table2").AddNew()
-                row_1("抵扣流水单号") = OO_00oOO.Vars.Var("当前抵扣流水单号")
-                row_1("抵扣日期") = DateTime.Today '日期
+                copied = copied + 1
+                Dim copy As Row = OO_00oOO.Tables("抵扣流水_Table2").AddNew()
+                copy("抵扣流水单号") = OO_00oOO.Vars.Var("当前抵扣流水单号")
+                copy("抵扣日期") = DateTime.Today '日期
 
-                row_1("单位编号") = row("单位编号")
-                row_1("单位名称") = row("单位名称")
-                row_1("发票号码") = row("发票号码")
-                row_1("发票日期") = row("日期")
-                row_1("品名") = row("品名")
-                row_1("单价") = row("单价")
-                row_1("数量") = row("数量")
-                row_1("金额") = row("金额")
+                copy("单位编号") = row("单位编号")
+                copy("单位名称") = row("单位名称")
+                copy("发票号码") = row("发票号码")
+                copy("发票日期") = row("日期")
+                copy("品名") = row("品名")
+                copy("单价") = row("单价")
+                copy("数量") = row("数量")
+                copy("金额") = row("金额")
             End If
         Next
-        ' n counts the rows copied, so zero means nothing was checked.
-        If n < 1 Then
+        ' Nothing copied means nothing was checked.
+        If copied < 1 Then
             MessageBox.Show("请先勾选没抵扣的发票")
         End If
     End Sub
 
     Public Sub AACXttiDN5f9R5khS(ByVal e As Foxtable.ControlEventArgs) '抵扣流水详细新增
-        Dim row_1 As Row = OO_00oOO.Tables("抵扣流水_Table2").AddNew()
-        row_1("抵扣流水单号") = OO_00oOO.Vars.Var("当前抵扣流水单号")
-        row_1("抵扣日期") = DateTime.Today '日期
+        Dim row As Row = OO_00oOO.Tables("抵扣流水_Table2").AddNew()
+        row("抵扣流水单号") = OO_00oOO.Vars.Var("当前抵扣流水单号")
+        row("抵扣日期") = DateTime.Today '日期
     End Sub
 #End Region
 
@@ -235,22 +235,22 @@ Public Module UserCode
         OO_00oOO.Functions.Execute("设置表格样式", "开票流水明细窗口_Table1")
         OO_00oOO.Functions.Execute("设置表格样式", "开票流水明细窗口_Table2")
 
-        Dim group As New Foxtable.SubtotalGroup
-        group.GroupOn = "品名"
-        group.TotalOn = "金额"
+        Dim lineGroup As New Foxtable.SubtotalGroup
+        lineGroup.GroupOn = "品名"
+        lineGroup.TotalOn = "金额"
 
         With OO_00oOO.Tables("开票流水明细窗口_Table1")
             .SubtotalGroups.Clear()
-            .SubtotalGroups.Add(group)
+            .SubtotalGroups.Add(lineGroup)
             .Subtotal(False)
         End With
-        Dim group_1 As New Foxtable.SubtotalGroup
-        group_1.GroupOn = "开票流水单号"
-        group_1.TotalOn = "流水金额"
+        Dim flowGroup As New Foxtable.SubtotalGroup
+        flowGroup.GroupOn = "开票流水单号"
+        flowGroup.TotalOn = "流水金额"
 
         With OO_00oOO.Tables("开票流水明细窗口_Table2")
             .SubtotalGroups.Clear()
-            .SubtotalGroups.Add(group_1)
+            .SubtotalGroups.Add(flowGroup)
             .Subtotal(False)
         End With
     End Sub
@@ -281,16 +281,16 @@ Public Module UserCode
 #Region "抵扣流水 抵扣 删除一行 责任链"
     Public Sub A9AkANf3ptCZWvhN4(ByVal e As Foxtable.ControlEventArgs)
         If OO_00oOO.Tables("抵扣流水_Table2").Current IsNot Nothing Then
-            Dim row_2 As Foxtable.Row
-            Dim var_fpth As String
+            Dim row As Foxtable.Row
+            Dim invoiceNumber As String
             ' The invoice number is read before Delete because the row is gone afterwards.
-            var_fpth = OO_00oOO.Tables("抵扣流水_Table2").Current("发票号码")
+            invoiceNumber = OO_00oOO.Tables("抵扣流水_Table2").Current("发票号码")
             OO_00oOO.Tables("抵扣流水_Table2").Current.Delete()
-            For Each row_2 In OO_00oOO.Tables("抵扣流水_Table1").Rows
-                If row_2("发票号码") = var_fpth Then
-                    row_2.Checked = False
+            For Each row In OO_00oOO.Tables("抵扣流水_Table1").Rows
+                If row("发票号码") = invoiceNumber Then
+                    row.Checked = False
                     ' Unchecking here means the save step clears this invoice's deduction mark.
-                    row_2("抵扣状态") = ""
+                    row("抵扣状态") = ""
                 End If
             Next
         End If
@@ -300,20 +300,20 @@ Public Module UserCode
 
 #Region "开票编辑窗口加载"
     Public Sub A9yataqjE5aZhSuae(ByVal e As Foxtable.FormEventArgs) '开票编辑窗口加载 按单据状态填写和锁定控件
-        Dim dbox As WinForm.ComboBox = e.Form.Controls("ComboBox1")
-        Dim txtb As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
-        Dim txtb_1 As WinForm.DropDownBox = e.Form.Controls("DropBox1")
-        Dim txtb_2 As WinForm.TextBox = e.Form.Controls("TextBox1")
-        Dim txtb_3 As WinForm.TextBox = e.Form.Controls("TextBox2")
-        Dim txtb_4 As WinForm.TextBox = e.Form.Controls("TextBox3")
-        Dim txtb_5 As WinForm.TextBox = e.Form.Controls("TextBox4")
-        Dim btn_1 As WinForm.Button = e.Form.Controls("Button1")
-        Dim btn_2 As WinForm.Button = e.Form.Controls("Button2")
-        Dim btn_3 As WinForm.Button = e.Form.Controls("Button3")
-        Dim btn_4 As WinForm.Button = e.Form.Controls("Button4")
-        Dim btn_5 As WinForm.Button = e.Form.Controls("Button5")
-        Dim table_1 As WinForm.Table = e.Form.Controls("Table1")
-        Dim table_2 As WinForm.Table = e.Form.Controls("Table2")
+        Dim directionBox As WinForm.ComboBox = e.Form.Controls("ComboBox1")
+        Dim datePicker As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
+        Dim unitBox As WinForm.DropDownBox = e.Form.Controls("DropBox1")
+        Dim unitNameBox As WinForm.TextBox = e.Form.Controls("TextBox1")
+        Dim statusBox As WinForm.TextBox = e.Form.Controls("TextBox2")
+        Dim textBox3 As WinForm.TextBox = e.Form.Controls("TextBox3")
+        Dim remarkBox As WinForm.TextBox = e.Form.Controls("TextBox4")
+        Dim addLineButton As WinForm.Button = e.Form.Controls("Button1")
+        Dim deleteLineButton As WinForm.Button = e.Form.Controls("Button2")
+        Dim submitButton As WinForm.Button = e.Form.Controls("Button3")
+        Dim issueButton As WinForm.Button = e.Form.Controls("Button4")
+        Dim revokeButton As WinForm.Button = e.Form.Controls("Button5")
+        Dim flowsTable As WinForm.Table = e.Form.Controls("Table1")
+        Dim linesTable As WinForm.Table = e.Form.Controls("Table2")
 
         OO_00oOO.Tables("开票编辑_Table1").Fill("select * from dbo_钱款流水 where 开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", "LiteInvoiceNew2024", False)
         OO_00oOO.Tables("开票编辑_Table2").Fill("select * from dbo_开票流水明细表 where 开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", "LiteInvoiceNew2024", False)
@@ -324,50 +324,50 @@ Public Module UserCode
 
         Select Case OO_00oOO.Vars.Var("开票流水单据状态")
             Case "新增"
-                txtb_3.Value = "预开"
-                txtb.Value = DateTime.Today
-                txtb_3.ForeColor = Color.Blue
-                btn_4.Enabled = False
-                btn_5.Enabled = False
-                table_2.Enabled = True
+                statusBox.Value = "预开"
+                datePicker.Value = DateTime.Today
+                statusBox.ForeColor = Color.Blue
+                issueButton.Enabled = False
+                revokeButton.Enabled = False
+                linesTable.Enabled = True
                 OO_00oOO.Tables("开票编辑_Table2").AllowEdit = True
             Case "编辑"
-                Dim row_1 As Foxtable.DataRow = OO_00oOO.DataTables("dbo_开票流水").SQLFind("开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", "", 0)
-                If row_1 IsNot Nothing Then
-                    dbox.Value = row_1("方向")
-                    txtb.Value = row_1("日期")
-                    txtb_1.Value = row_1("单位编号")
-                    txtb_2.Value = row_1("单位名称")
-                    txtb_3.Value = "开票进行中"
-                    txtb_5.Value = row_1("备注")
+                Dim invoiceRow As Foxtable.DataRow = OO_00oOO.DataTables("dbo_开票流水").SQLFind("开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", "", 0)
+                If invoiceRow IsNot Nothing Then
+                    directionBox.Value = invoiceRow("方向")
+                    datePicker.Value = invoiceRow("日期")
+                    unitBox.Value = invoiceRow("单位编号")
+                    unitNameBox.Value = invoiceRow("单位名称")
+                    statusBox.Value = "开票进行中"
+                    remarkBox.Value = invoiceRow("备注")
                 End If
-                table_2.Enabled = True
-                btn_5.Enabled = False
+                linesTable.Enabled = True
+                revokeButton.Enabled = False
                 OO_00oOO.Tables("开票编辑_Table2").AllowEdit = True
             Case "查看"
-                Dim row_2 As Foxtable.DataRow = OO_00oOO.DataTables("dbo_开票流水").SQLFind("开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", "", 0)
-                If row_2 IsNot Nothing Then
-                    dbox.Value = row_2("方向")
-                    txtb.Value = row_2("日期")
-                    txtb_1.Value = row_2("单位编号")
-                    txtb_2.Value = row_2("单位名称")
-                    txtb_3.Value = row_2("状态")
-                    txtb_5.Value = row_2("备注")
-                    txtb_3.ForeColor = Color.Red
+                Dim invoiceRow As Foxtable.DataRow = OO_00oOO.DataTables("dbo_开票流水").SQLFind("开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", "", 0)
+                If invoiceRow IsNot Nothing Then
+                    directionBox.Value = invoiceRow("方向")
+                    datePicker.Value = invoiceRow("日期")
+                    unitBox.Value = invoiceRow("单位编号")
+                    unitNameBox.Value = invoiceRow("单位名称")
+                    statusBox.Value = invoiceRow("状态")
+                    remarkBox.Value = invoiceRow("备注")
+                    statusBox.ForeColor = Color.Red
                 End If
-                dbox.Enabled = False
-                txtb.Enabled = False
-                txtb_1.Enabled = False
-                txtb_2.Enabled = False
-                txtb_3.Enabled = False
-                txtb_4.Enabled = False
-                txtb_5.Enabled = False
-                btn_1.Enabled = False
-                btn_2.Enabled = False
-                btn_3.Enabled = False
-                table_1.Enabled = False
-                table_2.Enabled = False
-                btn_4.Enabled = False
+                directionBox.Enabled = False
+                datePicker.Enabled = False
+                unitBox.Enabled = False
+                unitNameBox.Enabled = False
+                statusBox.Enabled = False
+                textBox3.Enabled = False
+                remarkBox.Enabled = False
+                addLineButton.Enabled = False
+                deleteLineButton.Enabled = False
+                submitButton.Enabled = False
+                flowsTable.Enabled = False
+                linesTable.Enabled = False
+                issueButton.Enabled = False
         End Select
         ' This total is what the save button compares against the selected payments.
         OO_00oOO.Vars.Var("开票总金额") = OO_00oOO.Tables("开票编辑_Table2").Compute("sum(金额)")
@@ -393,96 +393,96 @@ Public Module UserCode
 
 #Region "开票编辑保存关闭窗口"
     Public Sub ApLmioa2NKYglZai7(ByVal e As Foxtable.ControlEventArgs) '保存开票流水 修改应收/应付状态
-        Dim txtb As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
-        Dim txtb_1 As WinForm.DropDownBox = e.Form.Controls("DropBox1")
-        Dim txtb_2 As WinForm.TextBox = e.Form.Controls("TextBox1")
-        Dim dbox As WinForm.ComboBox = e.Form.Controls("ComboBox1")
-        Dim txtb_5 As WinForm.TextBox = e.Form.Controls("TextBox4")
+        Dim datePicker As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
+        Dim unitBox As WinForm.DropDownBox = e.Form.Controls("DropBox1")
+        Dim unitNameBox As WinForm.TextBox = e.Form.Controls("TextBox1")
+        Dim directionBox As WinForm.ComboBox = e.Form.Controls("ComboBox1")
+        Dim remarkBox As WinForm.TextBox = e.Form.Controls("TextBox4")
 
-        Dim var_dpzje As Double = OO_00oOO.Tables("开票编辑_Table1").Compute("sum(流水金额)", "选中='选中'")
-        ' var_cha is the invoice total minus the selected payments. With lines totalling 1000 and
-        ' selected payments of 800, var_cha is 200 and a receivable or payable of 200 is booked.
-        ' With selected payments of 1200, var_cha is -200 and a remittance of 200 is booked in the
+        Dim selectedPayments As Double = OO_00oOO.Tables("开票编辑_Table1").Compute("sum(流水金额)", "选中='选中'")
+        ' difference is the invoice total minus the selected payments. With lines totalling 1000 and
+        ' selected payments of 800, difference is 200 and a receivable or payable of 200 is booked.
+        ' With selected payments of 1200, difference is -200 and a remittance of 200 is booked in the
         ' else branch.
-        Dim var_cha As Decimal = OO_00oOO.Vars.Var("开票总金额") - var_dpzje
-        If var_cha > 0 Then
-            Dim var_bn As DialogResult = MessageBox.Show("当前开票金额大于汇款金额，是否继续", "提示", MessageBoxButtons.YesNo)
-            If var_bn = DialogResult.Yes Then
-                Dim var_bnxjhk As DialogResult = MessageBox.Show("是否把差额记录为现金", "提示", MessageBoxButtons.YesNo)
-                If var_bnxjhk = DialogResult.Yes Then
-                    Dim row_1 As Foxtable.DataRow = OO_00oOO.DataTables("dbo_钱款流水").AddNew(1)
-                    row_1("开票流水单号") = OO_00oOO.Vars.Var("当前开票流水单号")
-                    row_1("流水单号") = "HK" & Format(DateTime.Now, "yyyyMMddHHmmss")
-                    row_1("日期") = DateTime.Today '日期
-                    row_1("单位编号") = txtb_1.Value
-                    row_1("单位名称") = txtb_2.Value
-                    row_1("状态") = "已出票"
+        Dim difference As Decimal = OO_00oOO.Vars.Var("开票总金额") - selectedPayments
+        If difference > 0 Then
+            Dim answer As DialogResult = MessageBox.Show("当前开票金额大于汇款金额，是否继续", "提示", MessageBoxButtons.YesNo)
+            If answer = DialogResult.Yes Then
+                Dim cashAnswer As DialogResult = MessageBox.Show("是否把差额记录为现金", "提示", MessageBoxButtons.YesNo)
+                If cashAnswer = DialogResult.Yes Then
+                    Dim differenceRow As Foxtable.DataRow = OO_00oOO.DataTables("dbo_钱款流水").AddNew(1)
+                    differenceRow("开票流水单号") = OO_00oOO.Vars.Var("当前开票流水单号")
+                    differenceRow("流水单号") = "HK" & Format(DateTime.Now, "yyyyMMddHHmmss")
+                    differenceRow("日期") = DateTime.Today '日期
+                    differenceRow("单位编号") = unitBox.Value
+                    differenceRow("单位名称") = unitNameBox.Value
+                    differenceRow("状态") = "已出票"
                     ' A received invoice (开入) leaves a payable (应付), and any other direction
                     ' leaves a receivable (应收).
-                    If dbox.Value = "开入" Then
-                        row_1("流水方向") = "应付"
+                    If directionBox.Value = "开入" Then
+                        differenceRow("流水方向") = "应付"
                     Else
-                        row_1("流水方向") = "应收"
+                        differenceRow("流水方向") = "应收"
                     End If
 
-                    row_1("流水金额") = var_cha
-                    row_1("流水方式") = "差额现金"
-                    row_1("经手人") = OO_00oOO.User.Name
+                    differenceRow("流水金额") = difference
+                    differenceRow("流水方式") = "差额现金"
+                    differenceRow("经手人") = OO_00oOO.User.Name
                     ' The difference row carries this invoice number and is marked 选中. That way
                     ' the update below keeps it 已出票 and does not unlink it as an unselected row.
-                    row_1("选中") = "选中"
-                    row_1("备注") = "开票" & OO_00oOO.Vars.Var("当前开票流水单号") & "的应收款~~~开票金额大于汇款金额（记录为现金）"
-                    row_1.Save()
+                    differenceRow("选中") = "选中"
+                    differenceRow("备注") = "开票" & OO_00oOO.Vars.Var("当前开票流水单号") & "的应收款~~~开票金额大于汇款金额（记录为现金）"
+                    differenceRow.Save()
                     '新增一笔钱款流水 已出票
                 Else
-                    Dim row_1 As Foxtable.DataRow = OO_00oOO.DataTables("dbo_钱款流水").AddNew(1)
-                    row_1("开票流水单号") = OO_00oOO.Vars.Var("当前开票流水单号")
-                    row_1("流水单号") = "HK" & Format(DateTime.Now, "yyyyMMddHHmmss")
-                    row_1("日期") = DateTime.Today '日期
-                    row_1("单位编号") = txtb_1.Value
-                    row_1("单位名称") = txtb_2.Value
-                    row_1("状态") = "已出票"
-                    If dbox.Value = "开入" Then
-                        row_1("流水方向") = "应付"
+                    Dim differenceRow As Foxtable.DataRow = OO_00oOO.DataTables("dbo_钱款流水").AddNew(1)
+                    differenceRow("开票流水单号") = OO_00oOO.Vars.Var("当前开票流水单号")
+                    differenceRow("流水单号") = "HK" & Format(DateTime.Now, "yyyyMMddHHmmss")
+                    differenceRow("日期") = DateTime.Today '日期
+                    differenceRow("单位编号") = unitBox.Value
+                    differenceRow("单位名称") = unitNameBox.Value
+                    differenceRow("状态") = "已出票"
+                    If directionBox.Value = "开入" Then
+                        differenceRow("流水方向") = "应付"
                     Else
-                        row_1("流水方向") = "应收"
+                        differenceRow("流水方向") = "应收"
                     End If
 
-                    row_1("流水金额") = var_cha
-                    row_1("流水方式") = "差额汇款"
-                    row_1("经手人") = OO_00oOO.User.Name
-                    row_1("选中") = "选中"
-                    row_1("备注") = "开票" & OO_00oOO.Vars.Var("当前开票流水单号") & "的应收款~~~开票金额大于汇款金额"
-                    row_1.Save()
+                    differenceRow("流水金额") = difference
+                    differenceRow("流水方式") = "差额汇款"
+                    differenceRow("经手人") = OO_00oOO.User.Name
+                    differenceRow("选中") = "选中"
+                    differenceRow("备注") = "开票" & OO_00oOO.Vars.Var("当前开票流水单号") & "的应收款~~~开票金额大于汇款金额"
+                    differenceRow.Save()
                 End If
             Else
                 ' Declining leaves the window open and writes nothing.
                 Exit Sub
             End If
-        ElseIf var_cha < 0 Then
-            Dim var_bn As DialogResult = MessageBox.Show("当前开票金额小于汇款金额，是否继续", "提示", MessageBoxButtons.YesNo)
-            If var_bn = DialogResult.Yes Then
+        ElseIf difference < 0 Then
+            Dim answer As DialogResult = MessageBox.Show("当前开票金额小于汇款金额，是否继续", "提示", MessageBoxButtons.YesNo)
+            If answer = DialogResult.Yes Then
                 '新增一笔钱款流水 已出票
-                Dim row_1 As Foxtable.DataRow = OO_00oOO.DataTables("dbo_钱款流水").AddNew(1)
-                row_1("流水单号") = "HK" & Format(DateTime.Now, "yyyyMMddHHmmss")
-                row_1("日期") = DateTime.Today '日期
-                row_1("单位编号") = txtb_1.Value
-                row_1("单位名称") = txtb_2.Value
+                Dim differenceRow As Foxtable.DataRow = OO_00oOO.DataTables("dbo_钱款流水").AddNew(1)
+                differenceRow("流水单号") = "HK" & Format(DateTime.Now, "yyyyMMddHHmmss")
+                differenceRow("日期") = DateTime.Today '日期
+                differenceRow("单位编号") = unitBox.Value
+                differenceRow("单位名称") = unitNameBox.Value
 
                 ' A received invoice pays the surplus out (汇出), and any other direction takes it
                 ' in (汇入).
-                If dbox.Value = "开入" Then
-                    row_1("流水方向") = "汇出"
+                If directionBox.Value = "开入" Then
+                    differenceRow("流水方向") = "汇出"
                 Else
-                    row_1("流水方向") = "汇入"
+                    differenceRow("流水方向") = "汇入"
                 End If
 
-                ' var_cha is negative here, so it is flipped to a positive amount.
-                row_1("流水金额") = var_cha * -1
-                row_1("流水方式") = "差额"
-                row_1("经手人") = OO_00oOO.User.Name
-                row_1("备注") = "开票" & OO_00oOO.Vars.Var("当前开票流水单号") & "的差额~~~开票金额小于汇款金额"
-                row_1.Save()
+                ' difference is negative here, so it is flipped to a positive amount.
+                differenceRow("流水金额") = difference * -1
+                differenceRow("流水方式") = "差额"
+                differenceRow("经手人") = OO_00oOO.User.Name
+                differenceRow("备注") = "开票" & OO_00oOO.Vars.Var("当前开票流水单号") & "的差额~~~开票金额小于汇款金额"
+                differenceRow.Save()
             Else
                 ' Declining leaves the window open and writes nothing.
                 Exit Sub
@@ -490,14 +490,14 @@ Public Module UserCode
         End If
         ' Only the 编辑 state updates the header row to 已审核 here.
         If OO_00oOO.Vars.Var("开票流水单据状态") = "编辑" Then
-            Dim row_2 As Foxtable.DataRow = OO_00oOO.DataTables("dbo_开票流水").SQLFind("开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", "", 0)
-            row_2("方向") = dbox.Value
-            row_2("日期") = txtb.Value
-            row_2("状态") = "已审核"
-            row_2("单位编号") = txtb_1.Value
-            row_2("单位名称") = txtb_2.Value
-            row_2("备注") = txtb_5.Value
-            row_2.Save()
+            Dim invoiceRow As Foxtable.DataRow = OO_00oOO.DataTables("dbo_开票流水").SQLFind("开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", "", 0)
+            invoiceRow("方向") = directionBox.Value
+            invoiceRow("日期") = datePicker.Value
+            invoiceRow("状态") = "已审核"
+            invoiceRow("单位编号") = unitBox.Value
+            invoiceRow("单位名称") = unitNameBox.Value
+            invoiceRow("备注") = remarkBox.Value
+            invoiceRow.Save()
         End If
         ' These updates run on the database by filter. The rows loaded in the window are not
         ' touched, which is why the tables are reloaded afterwards.
@@ -603,34 +603,34 @@ Public Module UserCode
         OO_00oOO.Tables("表格样式").Filter = "表名='" & OO_00oOO.CurrentTable.Name & "'"
     End Sub
     Public Sub AIAJ0vobnFG17HNLs(ByVal e As Foxtable.ControlEventArgs) '提交开票信息或者修改开票信息 
-        Dim txtb As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
-        Dim txtb_1 As WinForm.DropDownBox = e.Form.Controls("DropBox1")
-        Dim txtb_2 As WinForm.TextBox = e.Form.Controls("TextBox1")
-        Dim txtb_3 As WinForm.TextBox = e.Form.Controls("TextBox2")
-        Dim dbox As WinForm.ComboBox = e.Form.Controls("ComboBox1")
-        Dim txtb_5 As WinForm.TextBox = e.Form.Controls("TextBox4")
+        Dim datePicker As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
+        Dim unitBox As WinForm.DropDownBox = e.Form.Controls("DropBox1")
+        Dim unitNameBox As WinForm.TextBox = e.Form.Controls("TextBox1")
+        Dim statusBox As WinForm.TextBox = e.Form.Controls("TextBox2")
+        Dim directionBox As WinForm.ComboBox = e.Form.Controls("ComboBox1")
+        Dim remarkBox As WinForm.TextBox = e.Form.Controls("TextBox4")
 
         Dim row As Row
         If OO_00oOO.Vars.Var("开票流水单据状态") = "新增" Then
             ' Is Nothing = False means the variable holds a row.
             If OO_00oOO.Vars.Var("开票流水主表新增行") Is Nothing = False Then
-                OO_00oOO.Vars.Var("开票流水主表新增行")("方向") = dbox.Value
-                OO_00oOO.Vars.Var("开票流水主表新增行")("日期") = txtb.Value '日期
-                OO_00oOO.Vars.Var("开票流水主表新增行")("状态") = txtb_3.Value
-                OO_00oOO.Vars.Var("开票流水主表新增行")("单位编号") = txtb_1.Value
-                OO_00oOO.Vars.Var("开票流水主表新增行")("单位名称") = txtb_2.Value
-                OO_00oOO.Vars.Var("开票流水主表新增行")("备注") = txtb_5.Value
+                OO_00oOO.Vars.Var("开票流水主表新增行")("方向") = directionBox.Value
+                OO_00oOO.Vars.Var("开票流水主表新增行")("日期") = datePicker.Value '日期
+                OO_00oOO.Vars.Var("开票流水主表新增行")("状态") = statusBox.Value
+                OO_00oOO.Vars.Var("开票流水主表新增行")("单位编号") = unitBox.Value
+                OO_00oOO.Vars.Var("开票流水主表新增行")("单位名称") = unitNameBox.Value
+                OO_00oOO.Vars.Var("开票流水主表新增行")("备注") = remarkBox.Value
                 OO_00oOO.Vars.Var("开票流水主表新增行").save()
             End If
         ElseIf OO_00oOO.Vars.Var("开票流水单据状态") = "编辑" Then
-            Dim row_1 As Foxtable.DataRow = OO_00oOO.DataTables("dbo_开票流水").SQLFind("开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", "", 0)
-            row_1("方向") = dbox.Value
-            row_1("日期") = txtb.Value '日期
-            row_1("状态") = txtb_3.Value
-            row_1("单位编号") = txtb_1.Value
-            row_1("单位名称") = txtb_2.Value
-            row_1("备注") = txtb_5.Value
-            row_1.Save()
+            Dim invoiceRow As Foxtable.DataRow = OO_00oOO.DataTables("dbo_开票流水").SQLFind("开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", "", 0)
+            invoiceRow("方向") = directionBox.Value
+            invoiceRow("日期") = datePicker.Value '日期
+            invoiceRow("状态") = statusBox.Value
+            invoiceRow("单位编号") = unitBox.Value
+            invoiceRow("单位名称") = unitNameBox.Value
+            invoiceRow("备注") = remarkBox.Value
+            invoiceRow.Save()
         End If
         ' Each row is linked or unlinked according to its check and saved one by one.
         For Each row In OO_00oOO.Tables("开票编辑_Table1").Rows
@@ -661,8 +661,8 @@ Public Module UserCode
 #Region "开票编辑"
 
     Public Sub AWYnX4biCFb00NYVJ(ByVal e As Foxtable.ControlEventArgs) '新增开票明细 增加一行
-        Dim row_1 As Row = OO_00oOO.Tables("开票编辑_Table2").AddNew()
-        row_1("开票流水单号") = OO_00oOO.Vars.Var("当前开票流水单号")
+        Dim row As Row = OO_00oOO.Tables("开票编辑_Table2").AddNew()
+        row("开票流水单号") = OO_00oOO.Vars.Var("当前开票流水单号")
     End Sub
 
     Public Sub ANfU4e6Qg4RvFNVoD(ByVal e As Foxtable.ControlEventArgs) '删除开票明细 删除一行
@@ -679,7 +679,7 @@ Public Module UserCode
 
 #Region "开票编辑删除开票流水"
     Public Sub AJCS1DXMB4LdhtGlg(ByVal e As Foxtable.ControlEventArgs) '撤销出票 恢复开票进行中
-        Dim txtb_3 As WinForm.TextBox = e.Form.Controls("TextBox2")
+        Dim statusBox As WinForm.TextBox = e.Form.Controls("TextBox2")
         ' Only the 查看 state rolls the invoice back to 开票进行中. In other states this button just
         ' reloads and closes.
         If OO_00oOO.Vars.Var("开票流水单据状态") = "查看" Then
@@ -692,7 +692,7 @@ Public Module UserCode
             OO_00oOO.DataTables("dbo_钱款流水").SQLDeleteFor("备注 like '%" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "%' and 流水方式 like '%差额%'")
             OO_00oOO.DataTables("dbo_钱款流水").SQLReplaceFor("状态", "", "开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", False)
             OO_00oOO.DataTables("dbo_开票流水明细表").SQLReplaceFor("状态", "", "开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "'", False)
-            txtb_3.ForeColor = Color.Blue
+            statusBox.ForeColor = Color.Blue
         End If
         OO_00oOO.DataTables("dbo_开票流水").Load(True)
         OO_00oOO.DataTables("dbo_开票流水明细表").Load(True)
@@ -710,20 +710,20 @@ Public Module UserCode
 
 #Region "选择开入方 判断是现金还是转账"
     Public Sub Ao5xBy5IimS7L5ynC(ByVal e As Foxtable.ControlEventArgs) ' "选择开入方 判断是现金还是转账"
-        Dim txtb_1 As WinForm.DropDownBox = e.Form.Controls("DropBox1")
-        Dim row As Foxtable.DataRow
-        Dim txtb_2 As WinForm.TextBox = e.Form.Controls("TextBox1")
+        Dim unitBox As WinForm.DropDownBox = e.Form.Controls("DropBox1")
+        Dim unitRow As Foxtable.DataRow
+        Dim unitNameBox As WinForm.TextBox = e.Form.Controls("TextBox1")
         If OO_00oOO.Vars.Var("开票流水单据状态") <> "查看" Then
-            row = OO_00oOO.DataTables("dbo_单位信息").Find("单位编号='" & SqlEscape(txtb_1.Value) & "'", "", 0)
-            If row Is Nothing = False Then
+            unitRow = OO_00oOO.DataTables("dbo_单位信息").Find("单位编号='" & SqlEscape(unitBox.Value) & "'", "", 0)
+            If unitRow Is Nothing = False Then
 
-                txtb_2.Value = row("单位名称")
+                unitNameBox.Value = unitRow("单位名称")
                 ' For a known party, lists unissued flows of that party that are unlinked or
                 ' already linked to this invoice.
-                OO_00oOO.Tables("开票编辑_Table1").Fill("select * from dbo_钱款流水 where (状态 is null or 状态='') and (开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "' or 开票流水单号 is null or 开票流水单号='') and 单位编号='" & SqlEscape(txtb_1.Value) & "'", "LiteInvoiceNew2024", False)
+                OO_00oOO.Tables("开票编辑_Table1").Fill("select * from dbo_钱款流水 where (状态 is null or 状态='') and (开票流水单号='" & SqlEscape(OO_00oOO.Vars.Var("当前开票流水单号")) & "' or 开票流水单号 is null or 开票流水单号='') and 单位编号='" & SqlEscape(unitBox.Value) & "'", "LiteInvoiceNew2024", False)
 
             Else
-                txtb_2.Value = ""
+                unitNameBox.Value = ""
 
 
                 ' For an unknown party, lists all unissued flows that have no link.
@@ -739,12 +739,12 @@ Public Module UserCode
             End If
             ' Existing invoices restore their checks from 选中. New ones have nothing to restore.
             If OO_00oOO.Vars.Var("开票流水单据状态") <> "新增" Then
-                Dim row_1 As Row
-                For Each row_1 In OO_00oOO.Tables("开票编辑_Table1").Rows
-                    If row_1("选中") = "选中" Then
-                        row_1.Checked = True
+                Dim flowRow As Row
+                For Each flowRow In OO_00oOO.Tables("开票编辑_Table1").Rows
+                    If flowRow("选中") = "选中" Then
+                        flowRow.Checked = True
                     Else
-                        row_1.Checked = False
+                        flowRow.Checked = False
                     End If
                 Next
             End If
@@ -810,14 +810,14 @@ Public Module UserCode
 #Region "钱款流水单据选择窗口计算"
     Public Sub AVS0wBnQ4blDbkG5x(ByVal e As Foxtable.ControlEventArgs)
         Dim t As Table = OO_00oOO.Tables("钱款流水_Table1")
-        Dim dbo As WinForm.NumericComboBox = e.Form.Controls("NumericComboBox1")
+        Dim amountBox As WinForm.NumericComboBox = e.Form.Controls("NumericComboBox1")
 
-        Dim n2 As Double = dbo.Value
+        Dim payment As Double = amountBox.Value
 
-        ' nx sums only rows whose 应收款状态 is exactly 选中. Rows already marked 选中-已收 are not counted
-        ' again.
-        Dim nx As Double = t.Compute("sum(流水金额)", "应收款状态='选中'")
-        If Math.Round(nx - n2, 2) = 0 Then
+        ' itemsTotal sums only rows whose 应收款状态 is exactly 选中. Rows already marked 选中-已收 are
+        ' not counted again.
+        Dim itemsTotal As Double = t.Compute("sum(流水金额)", "应收款状态='选中'")
+        If Math.Round(itemsTotal - payment, 2) = 0 Then
             Dim row As Foxtable.Row
             For Each row In t.Rows
                 If row("应收款状态") = "选中" Then
@@ -834,9 +834,9 @@ Public Module UserCode
             OO_00oOO.Vars.Var("钱款流水当前行")("状态") = "已出票"
 
 
-        ElseIf nx - n2 > 0 And nx > 0 Then
-            Dim dr As DialogResult = MessageBox.Show("汇款金额小于应收应付金额，是否继续？", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-            If dr = DialogResult.Yes Then
+        ElseIf itemsTotal - payment > 0 And itemsTotal > 0 Then
+            Dim answer As DialogResult = MessageBox.Show("汇款金额小于应收应付金额，是否继续？", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+            If answer = DialogResult.Yes Then
 
                 Dim row As Foxtable.Row
                 For Each row In t.Rows
@@ -850,35 +850,35 @@ Public Module UserCode
 
                 OO_00oOO.Vars.Var("钱款流水当前行")("状态") = "已出票"
                 '钱款流水增加一行，结余/不足部分记录为钱款流水
-                Dim row_busy As Row = OO_00oOO.Tables("dbo_钱款流水").AddNew
-                row_busy("日期") = DateTime.Today
-                row_busy("流水单号") = "HK" & Format(DateTime.Now, "yyyyMMddHHmmss")
-                row_busy("单位编号") = OO_00oOO.Vars.Var("钱款流水当前行")("单位编号")
-                row_busy("单位名称") = OO_00oOO.Vars.Var("钱款流水当前行")("单位名称")
+                Dim differenceRow As Row = OO_00oOO.Tables("dbo_钱款流水").AddNew
+                differenceRow("日期") = DateTime.Today
+                differenceRow("流水单号") = "HK" & Format(DateTime.Now, "yyyyMMddHHmmss")
+                differenceRow("单位编号") = OO_00oOO.Vars.Var("钱款流水当前行")("单位编号")
+                differenceRow("单位名称") = OO_00oOO.Vars.Var("钱款流水当前行")("单位名称")
                 ' Only 汇出 and 汇入 are mapped. Any other direction leaves 流水方向 empty on the new row.
                 If OO_00oOO.Vars.Var("钱款流水当前行")("流水方向") = "汇出" Then
-                    row_busy("流水方向") = "应付"
+                    differenceRow("流水方向") = "应付"
                 ElseIf OO_00oOO.Vars.Var("钱款流水当前行")("流水方向") = "汇入" Then
-                    row_busy("流水方向") = "应收"
+                    differenceRow("流水方向") = "应收"
                 End If
-                row_busy("流水金额") = nx - n2
+                differenceRow("流水金额") = itemsTotal - payment
                 ' Only 公账 and 现金 are mapped. Any other method leaves 流水方式 empty.
                 If OO_00oOO.Vars.Var("钱款流水当前行")("流水方式") = "公账" Then
-                    row_busy("流水方式") = "差额"
+                    differenceRow("流水方式") = "差额"
                 ElseIf OO_00oOO.Vars.Var("钱款流水当前行")("流水方式") = "现金" Then
-                    row_busy("流水方式") = "差额现金"
+                    differenceRow("流水方式") = "差额现金"
                 End If
-                row_busy("经手人") = OO_00oOO.User.Name
-                row_busy("备注") = OO_00oOO.Vars.Var("钱款流水当前行")("流水单号") & "的应收/应付金额"
-                row_busy("状态") = "已出票"
+                differenceRow("经手人") = OO_00oOO.User.Name
+                differenceRow("备注") = OO_00oOO.Vars.Var("钱款流水当前行")("流水单号") & "的应收/应付金额"
+                differenceRow("状态") = "已出票"
 
-                row_busy.Save()
+                differenceRow.Save()
             Else
                 Exit Sub
             End If
-        ElseIf nx - n2 < 0 And nx > 0 Then
-            Dim dr As DialogResult = MessageBox.Show("汇款金额大于应收应付金额，是否继续？", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-            If dr = DialogResult.Yes Then
+        ElseIf itemsTotal - payment < 0 And itemsTotal > 0 Then
+            Dim answer As DialogResult = MessageBox.Show("汇款金额大于应收应付金额，是否继续？", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+            If answer = DialogResult.Yes Then
 
                 Dim row As Foxtable.Row
                 For Each row In t.Rows
@@ -891,27 +891,27 @@ Public Module UserCode
 
                 OO_00oOO.Vars.Var("钱款流水当前行")("状态") = "已出票"
                 '钱款流水增加一行，结余/不足部分记录为钱款流水
-                Dim row_busy As Row = OO_00oOO.Tables("dbo_钱款流水").AddNew
-                row_busy("日期") = DateTime.Today
-                row_busy("流水单号") = "HK" & Format(DateTime.Now, "yyyyMMddHHmmss")
-                row_busy("单位编号") = OO_00oOO.Vars.Var("钱款流水当前行")("单位编号")
-                row_busy("单位名称") = OO_00oOO.Vars.Var("钱款流水当前行")("单位名称")
+                Dim differenceRow As Row = OO_00oOO.Tables("dbo_钱款流水").AddNew
+                differenceRow("日期") = DateTime.Today
+                differenceRow("流水单号") = "HK" & Format(DateTime.Now, "yyyyMMddHHmmss")
+                differenceRow("单位编号") = OO_00oOO.Vars.Var("钱款流水当前行")("单位编号")
+                differenceRow("单位名称") = OO_00oOO.Vars.Var("钱款流水当前行")("单位名称")
 
-                row_busy("流水方向") = OO_00oOO.Vars.Var("钱款流水当前行")("流水方向")
+                differenceRow("流水方向") = OO_00oOO.Vars.Var("钱款流水当前行")("流水方向")
 
-                row_busy("流水金额") = n2 - nx
-                row_busy("流水方式") = "差额"
-                row_busy("经手人") = OO_00oOO.User.Name
-                row_busy("备注") = OO_00oOO.Vars.Var("钱款流水当前行")("流水单号") & "的多余金额"
-                row_busy("应收款状态") = "选中"
-                row_busy.Save()
+                differenceRow("流水金额") = payment - itemsTotal
+                differenceRow("流水方式") = "差额"
+                differenceRow("经手人") = OO_00oOO.User.Name
+                differenceRow("备注") = OO_00oOO.Vars.Var("钱款流水当前行")("流水单号") & "的多余金额"
+                differenceRow("应收款状态") = "选中"
+                differenceRow.Save()
             Else
                 Exit Sub
             End If
 
         End If
-        ' This is reached whenever neither prompt was declined, including when nx is zero or
-        ' negative and no branch ran. The current row is then saved unchanged apart from any
+        ' This is reached whenever neither prompt was declined, including when itemsTotal is zero
+        ' or negative and no branch ran. The current row is then saved unchanged apart from any
         ' earlier edits.
         OO_00oOO.Vars.Var("钱款流水当前行").Save()
         e.Form.Close()

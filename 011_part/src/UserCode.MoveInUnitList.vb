@@ -9,10 +9,10 @@ Partial Public Module UserCode
     ''' </summary>
     ''' <param name="e">包含事件数据的事件参数</param>
     Public Sub AbTuS7AiXEDSgzC9x(ByVal e As ControlKeyEventArgs)
-        Dim db As DropDownBox = e.Sender
+        Dim box As DropDownBox = e.Sender
         ' Arrow keys act on the list only while it is open. Otherwise the box handles them as
         ' usual.
-        If Not db.DroppedDown Then Exit Sub
+        If Not box.DroppedDown Then Exit Sub
 
         Dim t As Foxtable.Table = Tables("下拉单位选择_Table1")
 

@@ -9,10 +9,10 @@ Partial Public Module UserCode
     ''' </summary>
     ''' <param name="e">可用于取消操作的事件参数</param>
     Public Sub A1HQVTuZpWfZMPl8K(ByVal e As ControlKeyPressEventArgs)
-        Dim db As DropDownBox = e.Sender
+        Dim box As DropDownBox = e.Sender
         ' Opening the list first lets the text filter act on what is typed next.
-        If Not db.DroppedDown Then
-            db.OpenDropDown()
+        If Not box.DroppedDown Then
+            box.OpenDropDown()
         End If
     End Sub
 

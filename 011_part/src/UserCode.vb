@@ -10,13 +10,13 @@ Partial Public Module UserCode
     ''' </summary>
     ''' <param name="e">可用于取消打开窗体等操作</param>
     Public Sub AQU6yoftJsrCpoLsu(ByVal e As FormEventArgs)
-        Dim cb As WinForm.ComboBox = e.Form.Controls("ComboBox2")
-        Dim cb1 As WinForm.ComboBox = e.Form.Controls("ComboBox3")
-        Dim db1 As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
-        Dim db As WinForm.DropDownBox = e.Form.Controls("DropBox1")
-        Dim ncb As WinForm.NumericComboBox = e.Form.Controls("NumericComboBox1")
-        Dim tb As WinForm.Table = e.Form.Controls("Table1")
-        Dim txb As WinForm.TextBox = e.Form.Controls("TextBox1")
+        Dim directionBox As WinForm.ComboBox = e.Form.Controls("ComboBox2")
+        Dim methodBox As WinForm.ComboBox = e.Form.Controls("ComboBox3")
+        Dim datePicker As WinForm.DateTimePicker = e.Form.Controls("DateTimePicker1")
+        Dim unitBox As WinForm.DropDownBox = e.Form.Controls("DropBox1")
+        Dim amountBox As WinForm.NumericComboBox = e.Form.Controls("NumericComboBox1")
+        Dim itemsTable As WinForm.Table = e.Form.Controls("Table1")
+        Dim unitNameBox As WinForm.TextBox = e.Form.Controls("TextBox1")
 
         Dim r As Row
         If Vars.Var("钱款流水当前行状态") = "新增" Then
@@ -33,13 +33,13 @@ Partial Public Module UserCode
 
         ' A settled entry (已出票) opens with every input disabled.
         If Tables("dbo_钱款流水").Current IsNot Nothing AndAlso Tables("dbo_钱款流水").Current.Item("状态") = "已出票" Then
-            cb.Enabled = False
-            cb1.Enabled = False
-            db1.Enabled = False
-            db.Enabled = False
-            ncb.Enabled = False
-            tb.Enabled = False
-            txb.Enabled = False
+            directionBox.Enabled = False
+            methodBox.Enabled = False
+            datePicker.Enabled = False
+            unitBox.Enabled = False
+            amountBox.Enabled = False
+            itemsTable.Enabled = False
+            unitNameBox.Enabled = False
         End If
         For Each r In Tables("钱款流水_Table1")
             ' Contains matches both 选中 and 选中-已收, so settled items also show checked.

@@ -53,33 +53,33 @@ Public Module UserCode
 
     Sub AgK6AXxj7MQmo9CbZ(e As Foxtable.ControlEventArgs)
 
-        Dim DKS As Integer = 0
+        Dim copied As Integer = 0
         Dim existing As Integer = Tables("抵扣流水_Table2").Rows.Count
         For Each r As Foxtable.Row In Tables("抵扣流水_Table1").Rows
             If r.Checked Then
                 ' Only rows that were in Table2 before this pass count, so every ticked line of one
                 ' invoice is copied. On the first duplicate invoice the loop stops, but rows
                 ' already added stay in Table2.
-                Dim h As Integer = Tables("抵扣流水_Table2").FindRow("发票号码='" & QuoteText(r("发票号码")) & "'")
-                If h >= 0 AndAlso h < existing Then
+                Dim found As Integer = Tables("抵扣流水_Table2").FindRow("发票号码='" & QuoteText(r("发票号码")) & "'")
+                If found >= 0 AndAlso found < existing Then
                     MessageBox.Show("这张发票已经勾选抵扣")
                     Return
                 End If
-                DKS = DKS + 1
-                Dim r2 As Foxtable.Row = Tables("抵扣流水_Table2").AddNew()
-                r2("抵扣流水单号") = Vars("当前抵扣流水单号")
-                r2("抵扣日期") = Date.Today
-                r2("单位编号") = r("单位编号")
-                r2("单位名称") = r("单位名称")
-                r2("发票号码") = r("发票号码")
-                r2("发票日期") = r("日期")
-                r2("品名") = r("品名")
-                r2("单价") = r("单价")
-                r2("数量") = r("数量")
-                r2("金额") = r("金额")
+                copied = copied + 1
+                Dim copy As Foxtable.Row = Tables("抵扣流水_Table2").AddNew()
+                copy("抵扣流水单号") = Vars("当前抵扣流水单号")
+                copy("抵扣日期") = Date.Today
+                copy("单位编号") = r("单位编号")
+                copy("单位名称") = r("单位名称")
+                copy("发票号码") = r("发票号码")
+                copy("发票日期") = r("日期")
+                copy("品名") = r("品名")
+                copy("单价") = r("单价")
+                copy("数量") = r("数量")
+                copy("金额") = r("金额")
             End If
         Next
-        If DKS < 1 Then
+        If copied < 1 Then
             MessageBox.Show("请先勾选没抵扣的发票")
         End If
     End Sub
@@ -87,12 +87,12 @@ Public Module UserCode
     Sub A9AkANf3ptCZWvhN4(e As Foxtable.ControlEventArgs)
 
         If Not Tables("抵扣流水_Table2").Current Is Nothing Then
-            Dim fph As String = Tables("抵扣流水_Table2").Current("发票号码")
+            Dim invoiceNumber As String = Tables("抵扣流水_Table2").Current("发票号码")
             ' Unchecking the matching invoice lines makes the next save clear their status.
             Tables("抵扣流水_Table2").Current.Delete()
 
             For Each r2 As Foxtable.Row In Tables("抵扣流水_Table1").Rows
-                If r2("发票号码") = fph Then
+                If r2("发票号码") = invoiceNumber Then
                     r2.Checked = False
                     r2("抵扣状态") = ""
                 End If
