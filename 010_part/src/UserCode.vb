@@ -11,7 +11,7 @@ Public Module UserCode
         Return System.Convert.ToString(value).Replace("'", "''")
     End Function
 
-#Region "开票编辑"
+#Region "钱款流水"
     Public Sub AQU6yoftJsrCpoLsu(ByVal e As Foxtable.FormEventArgs) '钱款流水单据选择窗口加载 填充应收应付流水 设置选中状态
         Dim directionBox As WinForm.ComboBox = e.Form.Controls("ComboBox2")
         Dim methodBox As WinForm.ComboBox = e.Form.Controls("ComboBox3")
@@ -268,7 +268,7 @@ Public Module UserCode
 
 #End Region
 
-#Region "单位信息编辑区域"
+#Region "钱款流水金额"
     Public Sub Aj5Dj7Gey5YzT3Z5m(ByVal e As Foxtable.ControlEventArgs)
         ' Negative amounts are refused, and Cancel keeps the value from being accepted.
         If e.Sender.Value < 0 Then
@@ -520,7 +520,7 @@ Public Module UserCode
     End Sub
 #End Region
 
-#Region "开票编辑 责任链模式 选择单位后确定下拉view按输入过滤条件"
+#Region "钱款流水 责任链模式 选择单位后确定下拉view按输入过滤条件"
     Public Sub AT0tHkAPpn2mdO8fK(ByVal e As Foxtable.ControlEventArgs) ' 单位编号 输入时过滤下拉单位
         Dim box As Foxtable.WinForm.DropDownBox = e.Sender
         If box.DroppedDown Then
@@ -564,7 +564,7 @@ Public Module UserCode
     End Sub
 #End Region
 
-#Region "开票编辑"
+#Region "下拉单位选择"
     Public Sub AVrzaTCVmXISjWodD(ByVal e As Foxtable.FormEventArgs) ' 下拉单位选择窗口加载 按输入过滤
         Dim txt As String = e.Form.DropDownBox.Text
         Dim t As Table = OO_00oOO.Tables("下拉单位选择_Table1")
