@@ -33,12 +33,14 @@ Public Class PaymentTests
     Public Sub TheWindowControlsWriteTheCurrentFlow()
         Dim r As String() = Replies(Run(Flows, "menu 新增钱款流水", "set 钱款流水 DateTimePicker1 2026-12-10", "set 钱款流水 ComboBox2 汇入", "set 钱款流水 ComboBox3 现金",
             "type 钱款流水 DropBox1 李四", "show 下拉单位选择", "key 钱款流水 DropBox1 Enter", "set 钱款流水 NumericComboBox1 80",
-            "set 钱款流水 NumericComboBox1 -5", "OK", "show 钱款流水", "set 钱款流水 NumericComboBox1 0", "show dbo_钱款流水", "type 钱款流水 DropBox1 华", "leave 钱款流水 DropBox1", "show 下拉单位选择"))
+            "set 钱款流水 NumericComboBox1 -5", "OK", "show 钱款流水", "set 钱款流水 NumericComboBox1 0", "show dbo_钱款流水", "type 钱款流水 DropBox1 华", "leave 钱款流水 DropBox1", "show 下拉单位选择",
+            "set 钱款流水 NumericComboBox1 123456.78", "click 钱款流水 Button1"))
         Assert.Contains("1 rows, current 0, row height 20, filter 单位名称 Like '%李四%'", r(6))
         Assert.Equal("message: 请输入正确金额" & vbLf, r(9))
         Assert.Contains("DateTimePicker1 = 2026-12-10" & vbLf & "ComboBox2 = 汇入" & vbLf & "ComboBox3 = 现金" & vbLf & "DropBox1 = U002" & vbLf & "TextBox1 = 东方布业" & vbLf & "NumericComboBox1 = 80", r(11))
         Assert.Matches(">8 \[ \] HK\d{14} \| 2026-12-10 \| 汇入 \| 现金 \| U002 \| 东方布业 \| 0 \|", r(13))
         Assert.Contains("== window 下拉单位选择 (closed)", r(16))
+        Assert.Equal("123456.78", Execute("select 流水金额 from dbo_钱款流水 where ID = 9"))
     End Sub
 
     <Fact>
